@@ -382,7 +382,7 @@ namespace WordPredictionMapPatcher
 		private static void CreateBackup(string targetMapName, string backupMapName)
 		{
 			Console.Write("Backing up target map file to {0} ...", backupMapName);
-			File.Copy(targetMapName, Path.Combine(new string[] { Path.GetDirectoryName(targetMapName), backupMapName }), false);
+			File.Copy(targetMapName, Path.Combine(new string[] { Path.GetDirectoryName(targetMapName), Path.GetFileName(backupMapName) }), false);
 			Console.WriteLine(" Done");
 		}
 		#endregion
