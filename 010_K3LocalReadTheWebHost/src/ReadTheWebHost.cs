@@ -23,9 +23,9 @@ namespace K3LocalReadTheWebHost
     /// </summary>
     internal class ReadTheWebHost
     {
-        internal const string CHROME_READ_THE_WEB_JSON_FILE = "com.belvitra.k3000.readtheweb.chrome.json";
-        internal const string FIREFOX_READ_THE_WEB_JSON_FILE = "com.belvitra.k3000.readtheweb.firefox.json";
-        internal const string EDGE_READ_THE_WEB_JSON_FILE = "com.belvitra.k3000.readtheweb.edge.json";
+        internal const string CHROME_READ_THE_WEB_JSON_FILE = "com.welnemexedu.k3000.readtheweb.chrome.json";
+        internal const string FIREFOX_READ_THE_WEB_JSON_FILE = "com.welnemexedu.k3000.readtheweb.firefox.json";
+        internal const string EDGE_READ_THE_WEB_JSON_FILE = "com.welnemexedu.k3000.readtheweb.edge.json";
         /// <summary>
         /// Appended to every message sent to K3 and stripped from every message read from it. Both
         /// sides must use the same marker, or replies never terminate.
