@@ -126,7 +126,7 @@ Partial Friend Class frmPatcher
 		Try
 			Dim sCmnDocs As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments)
 			Dim filePath As String = System.IO.Path.Combine(sCmnDocs, "DALNELIO\K3000CommonSettings.k3s")
-			Dim k3CommonSettings As New IniFileIO.IniFileIO
+			Dim k3CommonSettings As New GarraDor.KIniFileIO
 			k3CommonSettings.IniFileName = filePath
 
 			Dim serialNumber As String = k3CommonSettings.GetProfileItem("Installed", "CustomerServiceCode")
@@ -804,7 +804,7 @@ ErrDoPatch:     'Here the error message if an error occurs
 		If Err.Number <> 0 And modDirUtils.boolLogInFile Then
 			Dim errorMessage As String
 			errorMessage = String.Format("Error number {0} {1} ({2})", Err.Number, Err.Description, Err.Source)
-			patchUpdateLogger.SetUpdateFailed(updatePrimaryKey, errorMessage)
+			patchUpdateLogger?.SetUpdateFailed(updatePrimaryKey, errorMessage)
 			lbl_OneLineStatus.Text = "Patch failed."
 			If Not SilentUpdate Then
 				MsgBox(errorMessage)

@@ -81,7 +81,8 @@ Public Module K1000Reflector
 
         For Each fieldInfo As FieldInfo In k1000FieldInfos
             If fieldInfo.Name = fieldName Then
-                Return fieldInfo.GetValue(Nothing).ToString()
+                ' A type loaded for reflection only gives no field values, only constants.
+                Return If(fieldInfo.IsLiteral, fieldInfo.GetRawConstantValue(), fieldInfo.GetValue(Nothing)).ToString()
             End If
         Next
 
