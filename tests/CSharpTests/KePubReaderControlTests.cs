@@ -1,0 +1,179 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using CefSharp.WinForms;
+using KePubReaderControl;
+using Xunit;
+
+namespace CSharpTests
+{
+    public class KePubReaderControlTests
+    {
+        /// <summary>A reader on a shown form with a book loaded; what the page and voice get is captured.</summary>
+        sealed class Reader : IDisposable
+        {
+            public readonly TestFolder Folder = new TestFolder();
+            public readonly Form Form = new Form();
+            public readonly ReaderControl Control;
+            public readonly StringWriter Output = new StringWriter();
+            public readonly System.Collections.Generic.List<string> Diagnostics = new System.Collections.Generic.List<string>();
+            public readonly ChromiumWebBrowser Page;
+            readonly TextWriter _console = Console.Out;
+
+            public Reader(ReadingMode mode = ReadingMode.CONTINUOUS)
+            {
+                Console.SetOut(Output);
+                Control = new ReaderControl(Folder.Path, ReadingUnit.SENTENCE, mode) { DiagnosticMessagesEnabled = true, ReadingRef = new TTSLib.RefereedVoice(), InsertMarks = new AxTTSLib.AxInsertMarks() };
+                Control.DiagnosticMessage += (s, e) => Diagnostics.Add(e.Message);
+                Form.Controls.Add(Control);
+                Form.Show();
+                Control.PrepareForUse();
+                Control.LoadBook(Folder.File("book.epub", "pages"));
+                Page = Find(Control);
+            }
+
+            static ChromiumWebBrowser Find(Control control) =>
+                control as ChromiumWebBrowser ?? control.Controls.Cast<Control>().Select(Find).FirstOrDefault(c => c != null);
+
+            public string Taken()
+            {
+                Application.DoEvents();
+                string text = Output.ToString();
+                Output.GetStringBuilder().Clear();
+                return text;
+            }
+
+            public void Dispose()
+            {
+                Console.SetOut(_console);
+                Form.Dispose();
+                Folder.Dispose();
+            }
+        }
+
+        [Fact]
+        public void LoadingABookCopiesItBesideTheViewerAndPointsThePageAtIt()
+        {
+            using (var r = new Reader())
+            {
+                string copy = Directory.GetFiles(Path.Combine(r.Folder.Path, "reader", "books")).Single();
+                Assert.Matches(@"book_\d{11}\.epub$", copy);
+                Assert.Contains("[page] setBooksURL(\"books/" + Path.GetFileName(copy) + "\");", r.Taken());
+                Assert.Contains("MainFrame finished loading.", r.Diagnostics);
+            }
+        }
+
+        [Fact]
+        public void PageMessagesSetUpReadingSpeakAndTrackTheSelection()
+        {
+            using (var r = new Reader())
+            {
+                r.Taken();
+                r.Page.PostMessage("{\"MsgType\":\"LoadingComplete\"}");
+                Assert.Contains("[page] setReadingParams('Heather - US English', 2, ReadingUnit.SENTENCE, ReadingMode.CONTINUOUS, 1);", r.Taken());
+
+                string magnified = null;
+                r.Control.MagnifyReadWord += (s, e) => magnified = e.ReadWord;
+                r.Page.PostMessage("{\"MsgType\":\"StringToRead\",\"Message\":\"{\\\"StringToSendToTTS\\\":\\\"Hello  big world\\\"}\"}");
+                string spoken = r.Taken();
+                Assert.Contains("[voice] Hello big world", spoken);
+                Assert.Contains("[page] reader.onWordStart(0, 4);", spoken);
+                Assert.Equal("Hello", magnified);
+                r.Control.BookmarkEvent(1);
+                Assert.Equal("big", magnified);
+                Assert.True(r.Control.IsReading());
+
+                r.Page.PostMessage("{\"MsgType\":\"NewSelectionDetected\",\"Message\":\"  some words \"}");
+                Assert.Equal("some", r.Control.GetCurrentlySelectedWord());
+                r.Page.PostMessage("{\"MsgType\":\"ReadingStopped\"}");
+                Assert.Contains("HandleReadingStoppedMessage", r.Diagnostics);
+                r.Page.PostMessage("not a message");
+                Assert.Contains("JavascriptMessageReceived: not a message", r.Diagnostics);
+            }
+        }
+
+        [Fact]
+        public void ControlsSendTheirScriptsToThePage()
+        {
+            using (var r = new Reader())
+            {
+                bool stopped = false;
+                r.Control.ReadingStopped += (s, e) => stopped = true;
+                r.Taken();
+                r.Control.UpdateReadingMode(ReadingMode.SELF_PACED);
+                r.Control.UpdateReadingUnit(ReadingUnit.WORD);
+                Assert.Contains("setReadingParams('Heather - US English', 2, ReadingUnit.WORD, ReadingMode.SELF_PACED, 1);", r.Taken());
+                Assert.True(stopped);
+                r.Control.UpdateHighlightColors(0x0000FF, 0xFF0000);
+                Assert.Contains("[page] changeDualHighlightColor('#0000FF', '#FF0000');", r.Taken());
+                r.Control.NextPage();
+                r.Control.FastFoward();
+                Assert.Contains("[page] goNextPage();", r.Output.ToString());
+                Assert.Contains("[page] reader.fastForward(ReadingUnit.WORD);", r.Taken());
+            }
+        }
+
+        [Fact]
+        public void FontSizeStaysInItsRange()
+        {
+            using (var r = new Reader())
+            {
+                r.Taken();
+                r.Control.SetFontSize(20);
+                r.Control.SetFontSize(501);
+                Assert.DoesNotContain("setFontSize", r.Taken());
+                r.Control.SetFontSize(30);
+                r.Control.IncreaseFontSize();
+                Assert.Contains("[page] setFontSize(\"35%\");", r.Taken());
+                for (int i = 0; i < 7; i++) r.Control.DecreaseFontSize();
+                string sent = r.Taken();
+                Assert.Contains("setFontSize(\"5%\");", sent);
+                Assert.DoesNotContain("setFontSize(\"0%\");", sent);
+                r.Control.IncreaseFontSize();
+                Assert.Contains("setFontSize(\"5%\");", r.Taken());
+            }
+        }
+
+        [Fact]
+        public void ChaptersAreSplitFromThePageResult()
+        {
+            var chapters = new AudioFileDataManager("[{\"title\":\" One \",\"text\":\"First.\"},{\"title\":\"\",\"text\":\"Second.\"},{\"title\":\"Empty\",\"text\":\"  \"}]").GetChapterData();
+            Assert.Equal(new[] { "One", "Chapter 2" }, chapters.Select(c => c.Title));
+            Assert.Equal("Second.", chapters[1].Text);
+            Assert.Empty(new AudioFileDataManager(string.Empty).GetChapterData());
+            chapters[0].ResetData("All Text", "Everything.");
+            Assert.Equal(("All Text", "Everything."), (chapters[0].Title, chapters[0].Text));
+        }
+
+        [Theory]
+        [InlineData("  ab cd", 0, true, 2, 3, 4)]
+        [InlineData("ab\ncd", 2, true, 3, 4, 5)]
+        [InlineData("ab   ", 2, false, -1, -1, 5)]
+        [InlineData("ab", 5, false, -1, -1, 5)]
+        public void NextWordGivesInclusiveBounds(string text, int start, bool found, int wordStart, int wordEnd, int next)
+        {
+            Assert.Equal(found, Utilities.GetNextWord(text, start, out int s, out int e, out int n));
+            Assert.Equal((wordStart, wordEnd, next), (s, e, n));
+        }
+
+        [Theory]
+        [InlineData("one two", 5, 4)]
+        [InlineData("one two", 3, 4)]
+        [InlineData("one two   ", 9, 4)]
+        [InlineData("   ", 1, -1)]
+        public void WordStartFindsTheWordAtOrAfterAnIndex(string text, int index, int expected)
+        {
+            Assert.Equal(expected, Utilities.GetWordStart(text, index));
+        }
+
+        [Fact]
+        public void ColoursAndDescriptionsTranslate()
+        {
+            Assert.Equal("FF0000", Utilities.TranslateColorValueToRGB(0x0000FF));
+            Assert.Equal("123456", Utilities.TranslateColorValueToRGB(0x563412));
+            Assert.Equal("ReadingUnit.PARAGRAPH", ReadingUnit.PARAGRAPH.GetDescription());
+            Assert.Equal("WORD_BY_WORD", EnumEx.GetDescription(ReadingMode.WORD_BY_WORD));
+        }
+    }
+}
