@@ -46,25 +46,30 @@ public class FireflyBackend : FireflyEndpoint
         listener.Prefixes.Add(address.TrimEnd('/') + "/");
         listener.Start();
         Console.WriteLine("Firefly backend stand-in listening at {0} for {1} user(s).", address, backend._users.Count);
-        while (true)
+        new System.Threading.Thread(() =>
         {
-            HttpListenerContext context = listener.GetContext();
-            byte[] reply;
-            try
+            while (true)
             {
-                using (var reader = new StreamReader(context.Request.InputStream))
-                    reply = backend.Answer(reader.ReadToEnd());
+                HttpListenerContext context = listener.GetContext();
+                byte[] reply;
+                try
+                {
+                    using (var reader = new StreamReader(context.Request.InputStream))
+                        reply = backend.Answer(reader.ReadToEnd());
+                }
+                catch (Exception e)
+                {
+                    Console.WriteLine("Bad request: " + e.Message);
+                    reply = new byte[0];
+                    context.Response.StatusCode = 400;
+                }
+                context.Response.ContentType = "text/xml; charset=utf-8";
+                context.Response.OutputStream.Write(reply, 0, reply.Length);
+                context.Response.Close();
             }
-            catch (Exception e)
-            {
-                Console.WriteLine("Bad request: " + e.Message);
-                reply = new byte[0];
-                context.Response.StatusCode = 400;
-            }
-            context.Response.ContentType = "text/xml; charset=utf-8";
-            context.Response.OutputStream.Write(reply, 0, reply.Length);
-            context.Response.Close();
-        }
+        }) { IsBackground = true }.Start();
+        // Runs until its input ends or a line is read.
+        Console.ReadLine();
     }
 
     private const string Soap = "http://schemas.xmlsoap.org/soap/envelope/";
