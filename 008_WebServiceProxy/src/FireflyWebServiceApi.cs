@@ -203,19 +203,26 @@ namespace WebServiceProxy
             return Call(() => _client.SaveClientBlob(new saveClientBlobRequestBean { sessionId = SessionId, ownerId = ownerId, blobType = blobType, name = name, data = data })) != null;
         }
 
-        /// <summary>Saves the file under its name without extension.</summary>
-        private bool SaveFile(string ownerId, string blobType, string fileName)
+        /// <summary>Saves the file under the name given, or else its name without extension.</summary>
+        private bool SaveFile(string ownerId, string blobType, string fileName, string name = null)
         {
-            return File.Exists(fileName) && SaveBlob(ownerId, blobType, Path.GetFileNameWithoutExtension(fileName), File.ReadAllBytes(fileName));
+            return File.Exists(fileName) && SaveBlob(ownerId, blobType, name ?? Path.GetFileNameWithoutExtension(fileName), File.ReadAllBytes(fileName));
+        }
+
+        /// <summary>The blob's data, or null when there is none.</summary>
+        private byte[] FindBlob(string ownerId, string blobType, string name)
+        {
+            findClientBlobResponseBean blob = Call(() => _client.FindClientBlob(new findClientBlobRequestBean { sessionId = SessionId, ownerId = ownerId, blobType = blobType, name = name }));
+            return blob != null && blob.found ? blob.data ?? new byte[0] : null;
         }
 
         /// <summary>Writes the blob into the file; false when there is none.</summary>
         private bool ReadBlob(string ownerId, string blobType, string name, string fileName)
         {
-            findClientBlobResponseBean blob = Call(() => _client.FindClientBlob(new findClientBlobRequestBean { sessionId = SessionId, ownerId = ownerId, blobType = blobType, name = name }));
-            if (blob == null || !blob.found)
+            byte[] data = FindBlob(ownerId, blobType, name);
+            if (data == null)
                 return false;
-            File.WriteAllBytes(fileName, blob.data ?? new byte[0]);
+            File.WriteAllBytes(fileName, data);
             return true;
         }
 
@@ -238,25 +245,25 @@ namespace WebServiceProxy
 
         private bool RenameBlob(string ownerId, string blobType, string oldName, string newName)
         {
-            findClientBlobResponseBean blob = Call(() => _client.FindClientBlob(new findClientBlobRequestBean { sessionId = SessionId, ownerId = ownerId, blobType = blobType, name = oldName }));
-            return blob != null && blob.found && SaveBlob(ownerId, blobType, newName, blob.data ?? new byte[0]) && SaveBlob(ownerId, blobType, oldName, null);
+            byte[] data = FindBlob(ownerId, blobType, oldName);
+            return data != null && SaveBlob(ownerId, blobType, newName, data) && SaveBlob(ownerId, blobType, oldName, null);
         }
 
         public bool ReadPreferences(string UserID, string PreferencesFileName) => ReadBlob(UserID, PREFERENCES, PREFERENCES, PreferencesFileName);
         public int ReadPreferencesVersionNumber(string UserID) => BlobVersion(UserID, PREFERENCES, PREFERENCES);
-        public bool UpdatePreferences(string UserID, string PreferencesFileName) => File.Exists(PreferencesFileName) && SaveBlob(UserID, PREFERENCES, PREFERENCES, File.ReadAllBytes(PreferencesFileName));
+        public bool UpdatePreferences(string UserID, string PreferencesFileName) => SaveFile(UserID, PREFERENCES, PreferencesFileName, PREFERENCES);
 
         public bool ReadPageInfo(string UserID, string PreferencesFileName) => ReadBlob(UserID, PAGE_INFO, PAGE_INFO, PreferencesFileName);
         public int ReadPageInfoVersionNumber(string UserID) => BlobVersion(UserID, PAGE_INFO, PAGE_INFO);
-        public bool UpdatePageInfo(string UserID, string PreferencesFileName) => File.Exists(PreferencesFileName) && SaveBlob(UserID, PAGE_INFO, PAGE_INFO, File.ReadAllBytes(PreferencesFileName));
+        public bool UpdatePageInfo(string UserID, string PreferencesFileName) => SaveFile(UserID, PAGE_INFO, PreferencesFileName, PAGE_INFO);
 
         public bool ReadLocalPageInfo(string UserID, string PreferencesFileName) => ReadBlob(UserID, LOCAL_PAGE_INFO, LOCAL_PAGE_INFO, PreferencesFileName);
         public int ReadLocalPageInfoVersionNumber(string UserID) => BlobVersion(UserID, LOCAL_PAGE_INFO, LOCAL_PAGE_INFO);
-        public bool UpdateLocalPageInfo(string UserId, string PreferencesFileName) => File.Exists(PreferencesFileName) && SaveBlob(UserId, LOCAL_PAGE_INFO, LOCAL_PAGE_INFO, File.ReadAllBytes(PreferencesFileName));
+        public bool UpdateLocalPageInfo(string UserId, string PreferencesFileName) => SaveFile(UserId, LOCAL_PAGE_INFO, PreferencesFileName, LOCAL_PAGE_INFO);
 
         public bool ReadOCRCorrections(string UserID, string OCRCorrectionsFileName) => ReadBlob(UserID, OCR_CORRECTIONS, OCR_CORRECTIONS, OCRCorrectionsFileName);
         public int ReadOCRCorrectionsVersionNumber(string UserID) => BlobVersion(UserID, OCR_CORRECTIONS, OCR_CORRECTIONS);
-        public bool UpdateOCRCorrections(string UserID, string OCRCorrectionsFileName) => File.Exists(OCRCorrectionsFileName) && SaveBlob(UserID, OCR_CORRECTIONS, OCR_CORRECTIONS, File.ReadAllBytes(OCRCorrectionsFileName));
+        public bool UpdateOCRCorrections(string UserID, string OCRCorrectionsFileName) => SaveFile(UserID, OCR_CORRECTIONS, OCRCorrectionsFileName, OCR_CORRECTIONS);
 
         /// <summary>Pronunciations are kept per voice engine, named by the file.</summary>
         public bool UpdatePronunciations(string UserID, string PronunciationsFileName) => SaveFile(UserID, PRONUNCIATIONS, PronunciationsFileName);
@@ -273,7 +280,7 @@ namespace WebServiceProxy
         public bool RenameWordList(string UserID, string OldWordListName, string NewWordListName) => RenameBlob(UserID, WORD_LIST, OldWordListName, NewWordListName);
 
         /// <summary>Toolbar sets belong to the site rather than to a user.</summary>
-        public bool CreateToolbarSet(string SiteID, string ToolbarSetName, string ToolbarSetFileName) => File.Exists(ToolbarSetFileName) && SaveBlob(SiteID, TOOLBAR_SET, ToolbarSetName, File.ReadAllBytes(ToolbarSetFileName));
+        public bool CreateToolbarSet(string SiteID, string ToolbarSetName, string ToolbarSetFileName) => SaveFile(SiteID, TOOLBAR_SET, ToolbarSetFileName, ToolbarSetName);
         public bool ReadToolbarSet(string SiteID, string ToolbarSetName, string ToolbarSetFileName) => ReadBlob(SiteID, TOOLBAR_SET, ToolbarSetName, ToolbarSetFileName);
         public List<string> ReadToolbarSets(string SiteID) => ListBlobs(SiteID, TOOLBAR_SET);
         public bool DeleteToolbarSet(string SiteID, string ToolbarSetName) => SaveBlob(SiteID, TOOLBAR_SET, ToolbarSetName, null);

@@ -128,7 +128,7 @@ public class FireflyBackend : FireflyEndpoint
         return session.UserName;
     }
 
-    private static responseBean Expired() => Error<responseBean>(WebProxyErrorCode.SessionHasExpired, "The session has expired.");
+    private static T Expired<T>() where T : responseBean, new() => Error<T>(WebProxyErrorCode.SessionHasExpired, "The session has expired.");
 
     public isUpResponse isUp(isUpRequest request) => new isUpResponse(true);
 
@@ -147,18 +147,18 @@ public class FireflyBackend : FireflyEndpoint
     public LogoutResponse1 Logout(LogoutRequest request)
     {
         if (SessionUser(request.RequestBean) == null)
-            return new LogoutResponse1(Expired());
+            return new LogoutResponse1(Expired<responseBean>());
         _sessions.Remove(request.RequestBean.sessionId);
         return new LogoutResponse1(new responseBean());
     }
 
     public KeepSessionAliveResponse1 KeepSessionAlive(KeepSessionAliveRequest request) =>
-        new KeepSessionAliveResponse1(SessionUser(request.RequestBean) == null ? Expired() : new responseBean());
+        new KeepSessionAliveResponse1(SessionUser(request.RequestBean) == null ? Expired<responseBean>() : new responseBean());
 
     public LogDataPointsResponse1 LogDataPoints(LogDataPointsRequest request)
     {
         if (SessionUser(request.LogDataPointRequestBean) == null)
-            return new LogDataPointsResponse1(Expired());
+            return new LogDataPointsResponse1(Expired<responseBean>());
         _dataPoints.AddRange(request.LogDataPointRequestBean.dataPoints ?? new string[0][]);
         Console.WriteLine("{0} data point(s) logged: {1}", _dataPoints.Count, string.Join("; ", _dataPoints.Select(p => string.Join(",", p))));
         return new LogDataPointsResponse1(new responseBean());
@@ -167,7 +167,7 @@ public class FireflyBackend : FireflyEndpoint
     public LogClientUpdatesResponse1 LogClientUpdates(LogClientUpdatesRequest request)
     {
         if (SessionUser(request.LogClientUpdateRequestBean) == null)
-            return new LogClientUpdatesResponse1(Expired());
+            return new LogClientUpdatesResponse1(Expired<responseBean>());
         _dataPoints.AddRange(request.LogClientUpdateRequestBean.updates ?? new string[0][]);
         return new LogClientUpdatesResponse1(new responseBean());
     }
@@ -178,7 +178,7 @@ public class FireflyBackend : FireflyEndpoint
     {
         saveClientBlobRequestBean save = request.SaveClientBlobRequestBean;
         if (SessionUser(save) == null)
-            return new SaveClientBlobResponse1(Expired());
+            return new SaveClientBlobResponse1(Expired<responseBean>());
         string key = BlobKey(save.ownerId, save.blobType, save.name);
         if (save.data == null)
             _blobs.Remove(key);
@@ -191,7 +191,7 @@ public class FireflyBackend : FireflyEndpoint
     {
         findClientBlobRequestBean find = request.FindClientBlobRequestBean;
         if (SessionUser(find) == null)
-            return new FindClientBlobResponse1(Error<findClientBlobResponseBean>(WebProxyErrorCode.SessionHasExpired, "The session has expired."));
+            return new FindClientBlobResponse1(Expired<findClientBlobResponseBean>());
         bool found = _blobs.TryGetValue(BlobKey(find.ownerId, find.blobType, find.name), out Blob blob);
         return new FindClientBlobResponse1(new findClientBlobResponseBean { found = found, version = found ? blob.Version : 0, data = found ? blob.Data : null });
     }
@@ -200,7 +200,7 @@ public class FireflyBackend : FireflyEndpoint
     {
         findClientDataRequestBean find = request.FindClientDataRequestBean;
         if (SessionUser(find) == null)
-            return new FindClientDataResponse1(Error<findClientDataResponseBean>(WebProxyErrorCode.SessionHasExpired, "The session has expired."));
+            return new FindClientDataResponse1(Expired<findClientDataResponseBean>());
         string prefix = BlobKey(find.ownerId, find.blobType, string.Empty);
         var matches = _blobs.Where(b => b.Key.StartsWith(prefix, StringComparison.Ordinal) && (find.name == null || b.Key == prefix + find.name)).ToList();
         return new FindClientDataResponse1(new findClientDataResponseBean
