@@ -1178,6 +1178,7 @@ namespace WordPredictionSuggestionControl
 			ShowIcon = false;
 			ShowInTaskbar = false;
 			SizeGripStyle = SizeGripStyle.Hide;
+			StartPosition = FormStartPosition.Manual;
 			TopMost = true;
 			Activated += WordPredictionsSuggestions_Activated;
 			Deactivate += WordPredictionsSuggestions_Deactivate;

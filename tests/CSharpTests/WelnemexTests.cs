@@ -1,4 +1,3 @@
-using System.Linq;
 using Welnemex.WordPredictionEngine;
 using Xunit;
 
@@ -6,7 +5,7 @@ namespace CSharpTests
 {
     public class WelnemexTests
     {
-        const string Words = "[VERSION]\n2\n[SINGLE WORDS]\nthe 120\nthere 40\nfish 12\nphone 8\n[WORD PAIRS]\nthe\tfish\t5\n";
+        const string Words = "[VERSION]\n2\n[SINGLE WORDS]\nthe 120\nthaw 2\nthere 40\nfish 12\nphone 8\nkite 3\n[WORD PAIRS]\nthe\tfish\t5\nkite\tstring\t9\nkite\tsurf\t10\n";
 
         static WordPredictionEngine Load(TestFolder folder, string words = Words)
         {
@@ -28,10 +27,26 @@ namespace CSharpTests
             using (var folder = new TestFolder())
             {
                 var engine = Load(folder);
-                Assert.Equal(new[] { "the", "there" }, Predict(engine, "th").OrderBy(w => w).ToArray());
+                Assert.Equal(new[] { "the", "there", "thaw" }, Predict(engine, "th"));
                 Assert.Equal(120, engine.GetSingleWordFrequency("the"));
                 Assert.Equal("fish", engine.FirstWordPair("the", string.Empty));
                 Assert.Empty(Predict(engine, "zz"));
+            }
+        }
+
+        [Fact]
+        public void LearningAPairAddsToItsCountAndRanksItByCount()
+        {
+            using (var folder = new TestFolder())
+            {
+                var engine = Load(folder);
+                Assert.Equal("surf", engine.FirstWordPair("kite", string.Empty));
+                engine.IncrementWordPair("kite", "string");
+                engine.IncrementWordPair("kite", "string");
+                Assert.Equal("string", engine.FirstWordPair("kite", string.Empty));
+                Assert.Equal("surf", engine.NextWordPair());
+                Assert.True(engine.SaveWordFrequencies(folder.File("saved.txt")));
+                Assert.Contains("kite\tstring\t11", System.IO.File.ReadAllText(folder.File("saved.txt")));
             }
         }
 

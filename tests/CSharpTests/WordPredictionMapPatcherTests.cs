@@ -19,18 +19,25 @@ namespace CSharpTests
         {
             using (var folder = new TestFolder())
             {
-                string update = folder.File("u.txt", "[VERSION]\n2\n[SINGLE WORDS]\nzebra apple\nyak\t4\n[WORD PAIRS]\nx\ty\t1\n");
-                string target = folder.File("t.txt", "[VERSION]\n1\n[SINGLE WORDS]\napple\t3\n[WORD PAIRS]\nthe\tapple\t2\n");
-                string phoneticUpdate = folder.File("pu.txt", "PhoneticMap file version 2\nf\tph\n");
-                string phoneticTarget = folder.File("pt.txt", "PhoneticMap file version 1\n");
-                Run(update, target, phoneticUpdate, phoneticTarget);
-                Assert.Equal(new[] { "[VERSION]", "2", "[SINGLE WORDS]", "apple\t3", "yak\t1", "zebra\t1", "[WORD PAIRS]", "the\tapple\t2" }, File.ReadAllLines(target));
-                Assert.Equal(File.ReadAllText(phoneticUpdate), File.ReadAllText(phoneticTarget));
-                Assert.Equal(6, Directory.GetFiles(folder.Path).Length);
+                // Relative names with a folder, as a user types them: the backups go beside the targets.
+                string maps = Directory.CreateDirectory(folder.File("maps")).FullName, current = Environment.CurrentDirectory;
+                File.WriteAllText(Path.Combine(maps, "u.txt"), "[VERSION]\n2\n[SINGLE WORDS]\nzebra apple\nyak\t4\n[WORD PAIRS]\nx\ty\t1\n");
+                File.WriteAllText(Path.Combine(maps, "t.txt"), "[VERSION]\n1\n[SINGLE WORDS]\napple\t3\n[WORD PAIRS]\nthe\tapple\t2\n");
+                File.WriteAllText(Path.Combine(maps, "pu.txt"), "PhoneticMap file version 2\nf\tph\n");
+                File.WriteAllText(Path.Combine(maps, "pt.txt"), "PhoneticMap file version 1\n");
+                Environment.CurrentDirectory = folder.Path;
+                try
+                {
+                    Run("maps/u.txt", "maps/t.txt", "maps/pu.txt", "maps/pt.txt");
+                    Assert.Equal(new[] { "[VERSION]", "2", "[SINGLE WORDS]", "apple\t3", "yak\t1", "zebra\t1", "[WORD PAIRS]", "the\tapple\t2" }, File.ReadAllLines("maps/t.txt"));
+                    Assert.Equal(File.ReadAllText("maps/pu.txt"), File.ReadAllText("maps/pt.txt"));
+                    Assert.Equal(6, Directory.GetFiles(maps).Length);
 
-                // The same update again changes nothing and takes no new backup.
-                Run(update, target, phoneticUpdate, phoneticTarget);
-                Assert.Equal(6, Directory.GetFiles(folder.Path).Length);
+                    // The same update again changes nothing and takes no new backup.
+                    Run("maps/u.txt", "maps/t.txt", "maps/pu.txt", "maps/pt.txt");
+                    Assert.Equal(6, Directory.GetFiles(maps).Length);
+                }
+                finally { Environment.CurrentDirectory = current; }
             }
         }
 

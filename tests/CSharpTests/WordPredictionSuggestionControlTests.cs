@@ -91,7 +91,6 @@ namespace CSharpTests
         {
             using (var popup = Popup("one", "two"))
             {
-                popup.PositionSuggestionForm(0, 0, true);
                 popup.PositionSetting = setting;
                 popup.FixedPositionLocation = new Point(7, 9);
                 popup.PositionSuggestionForm(100, 100, true);

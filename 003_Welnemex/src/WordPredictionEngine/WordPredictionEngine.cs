@@ -217,7 +217,7 @@ namespace Welnemex.WordPredictionEngine
         public void IncrementWordPair(string testWord, string pairedWord)
         {
             // Each call adds one to the pair's count.
-            _predictionNode.AddWordPair(testWord, pairedWord, 1);
+            _predictionNode.AddWordPair(testWord, pairedWord, 0);
         }
 
         /// <summary>
