@@ -130,11 +130,12 @@ namespace Welnemex.KesSocket {
                 }
 
                 catch ( SocketException e ) {
-                    // If the host closed their socket, fire the close event; otherwise rethrow.
+                    // If the host closed their socket, fire the close event; a receive ended by this
+                    // side's close takes no action; otherwise rethrow.
                     if ( e.ErrorCode == 10054 ) {
                         OnClose ( );
                     }
-                    else {
+                    else if ( e.SocketErrorCode != SocketError.Interrupted && e.SocketErrorCode != SocketError.OperationAborted ) {
                         throw;
                     }
                 }
@@ -178,8 +179,6 @@ namespace Welnemex.KesSocket {
                 KesSocketState state = (KesSocketState) ar.AsyncState;
                 // Complete sending the data to the remote device.  
                 state.WorkSocket.EndSend ( ar );
-
-                state.WorkSocket.BeginReceive ( state.buffer, 0, KesSocketState.BUFFERSIZE, 0, out state.SocketError, new AsyncCallback ( ReadCallback ), state );
             }
             catch ( Exception ) {
             }

@@ -1,4 +1,5 @@
 using System.Collections.Concurrent;
+using System.Text;
 using System.Threading;
 using Welnemex.KesSocket;
 using Xunit;
@@ -31,6 +32,52 @@ namespace CSharpTests
             Assert.Equal("ping" + KesSocketState.MSG_DELIM_END, atServer);
             Assert.True(clientRead.TryTake(out string atClient, 5000));
             Assert.Equal("pong ä" + KesSocketState.MSG_DELIM_END, atClient);
+        }
+
+        [Fact]
+        public void MessagesSentBackToBackArriveOnceInOrderAndClosingGoesOn()
+        {
+            const int port = 5392;
+            var atServer = new StringBuilder();
+            var atClient = new StringBuilder();
+            var server = new KesServerSocket(port);
+            server.AcceptEvent += (sender, e) =>
+            {
+                e.KSocket.ReadEvent += (s, r) => { lock (atServer) atServer.Append(r.Message); e.KSocket.SendData(r.Message); };
+                e.KSocket.StartReceiving();
+            };
+            new Thread(server.StartListening) { IsBackground = true }.Start();
+            Thread.Sleep(300);
+
+            var client = new KesClientSocket { ServerIpAddress = "127.0.0.1", ServerPort = port };
+            client.ReadEvent += (s, r) => { lock (atClient) atClient.Append(r.Message); };
+            Assert.True(client.Connect());
+            string sent = string.Empty;
+            for (int i = 1; i <= 5; i++)
+            {
+                client.SendData("to server " + i + " café");
+                sent += "to server " + i + " café" + KesSocketState.MSG_DELIM_END;
+            }
+            for (int wait = 0; wait < 50 && atClient.Length < sent.Length; wait++) Thread.Sleep(100);
+            Thread.Sleep(300);
+            lock (atServer) Assert.Equal(sent, atServer.ToString());
+            lock (atClient) Assert.Equal(sent, atClient.ToString());
+
+            // A receive ended by this side's close must not bring the program down (the close races
+            // with the ending receive, so several clients try it).
+            client.Close();
+            for (int i = 0; i < 10; i++)
+            {
+                var next = new KesClientSocket { ServerIpAddress = "127.0.0.1", ServerPort = port };
+                var echoed = new ManualResetEventSlim();
+                next.ReadEvent += (s, r) => echoed.Set();
+                Assert.True(next.Connect());
+                next.SendData("again");
+                Assert.True(echoed.Wait(5000));
+                next.Close();
+            }
+            Thread.Sleep(300);
+            Assert.False(client.IsConnected);
         }
 
         [Fact]
