@@ -369,22 +369,14 @@ namespace K3LocalReadTheWebHost
                 return null;
             }
 
-            // The length prefix counts bytes but is used here as a char count. Multi-byte UTF-8
-            // text decodes to fewer chars, leaving trailing '\0' in the string.
-            char[] chars = new char[length];
-            string result = "";
+            // The length prefix counts bytes: exactly that many are read, however they arrive, and
+            // decoded as UTF-8.
+            byte[] body = new byte[length];
+            int read = 0, count;
+            while (read < length && (count = inStream.Read(body, read, length - read)) > 0)
+                read += count;
 
-            // Disposing the reader also closes stdin. Later calls reopen the standard input
-            // stream.
-            using (StreamReader sr = new StreamReader(inStream))
-            {
-                while (sr.Peek() >= 0)
-                {
-                    sr.Read(chars, 0, chars.Length);
-                }
-            }
-
-            result = new string(chars);
+            string result = Encoding.UTF8.GetString(body, 0, read);
             ReadTheWebMessage msg = new ReadTheWebMessage(result);
 
             // A message with no action counts as end of input, which stops the host.

@@ -100,9 +100,9 @@ namespace K3LocalReadTheWebHost
 
         /// <summary>
         /// The message itself when its UTF-8 form fits in maxSize bytes. Otherwise its JSON text is
-        /// cut into pieces of at most maxSize bytes (as escaped in a JSON string), each sent as
-        /// {"action", "messageId", "chunkIndex", "chunkCount", "chunkData"}; the extension joins the
-        /// chunkData values in order.
+        /// cut into pieces, each sent as {"action", "messageId", "chunkIndex", "chunkCount",
+        /// "chunkData"} of at most maxSize bytes in all; the extension joins the chunkData values in
+        /// order.
         /// </summary>
         public List<JObject> GeneratedChunkedResponse(int maxSize)
         {
@@ -110,6 +110,9 @@ namespace K3LocalReadTheWebHost
             if (Encoding.UTF8.GetByteCount(text) <= maxSize)
                 return new List<JObject> { _json };
 
+            // Each piece leaves room for its chunk's other fields (counted at the largest index a
+            // piece of one character could reach).
+            int pieceLimit = maxSize - Encoding.UTF8.GetByteCount(Chunk(text.Length, text.Length, string.Empty).ToString(Formatting.None));
             var pieces = new List<string>();
             var piece = new StringBuilder();
             int pieceSize = 0;
@@ -117,7 +120,7 @@ namespace K3LocalReadTheWebHost
             {
                 string unit = char.IsHighSurrogate(text[i]) && i + 1 < text.Length ? text.Substring(i++, 2) : text[i].ToString();
                 int size = Encoding.UTF8.GetByteCount(JsonConvert.ToString(unit)) - 2;
-                if (pieceSize + size > maxSize)
+                if (pieceSize + size > pieceLimit)
                 {
                     pieces.Add(piece.ToString());
                     piece.Clear();
@@ -130,17 +133,20 @@ namespace K3LocalReadTheWebHost
 
             var chunks = new List<JObject>();
             for (int i = 0; i < pieces.Count; i++)
-            {
-                chunks.Add(new JObject
-                {
-                    ["action"] = action,
-                    ["messageId"] = messageId,
-                    ["chunkIndex"] = i,
-                    ["chunkCount"] = pieces.Count,
-                    ["chunkData"] = pieces[i]
-                });
-            }
+                chunks.Add(Chunk(i, pieces.Count, pieces[i]));
             return chunks;
+        }
+
+        private JObject Chunk(int index, int count, string data)
+        {
+            return new JObject
+            {
+                ["action"] = action,
+                ["messageId"] = messageId,
+                ["chunkIndex"] = index,
+                ["chunkCount"] = count,
+                ["chunkData"] = data
+            };
         }
     }
 }

@@ -6,7 +6,8 @@ using System.Text;
 // Plays the browser extension: starts the Read The Web host from its folder, writes each request
 // as length-prefixed JSON to its standard input and prints the length-prefixed replies. When no
 // Welnemex 3000 install is registered, the host's folder is registered as the install, since the
-// host looks the install up before it starts the main app (here its simulator).
+// host looks the install up before it starts the main app (here its simulator); that entry is
+// removed again at the end.
 class Program
 {
     static readonly string[] Requests =
@@ -23,8 +24,10 @@ class Program
     static void Main(string[] args)
     {
         string hostFolder = Path.GetFullPath(args[0]);
-        using (var installed = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\DALNELIO\Welnemex 3000\Installed"))
-            if (string.IsNullOrEmpty(installed.GetValue("ProgramPath") as string))
+        const string installKey = @"SOFTWARE\DALNELIO\Welnemex 3000\Installed";
+        bool registered;
+        using (var installed = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(installKey))
+            if (registered = string.IsNullOrEmpty(installed.GetValue("ProgramPath") as string))
                 installed.SetValue("ProgramPath", hostFolder);
         var start = new ProcessStartInfo("mono", "K3LocalReadTheWebHost.exe")
         {
@@ -48,6 +51,9 @@ class Program
             input.Close();
             host.WaitForExit(10000);
         }
+        if (registered)
+            using (var installed = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(installKey))
+                installed.DeleteValue("ProgramPath");
     }
 
     static string ReadReply(Stream output)

@@ -1,7 +1,8 @@
 // Stand-in for the main app (Welnemex 3000) that the Read The Web host starts and talks to over
 // TCP when its UseK3Simulator setting is on. It reads the host's ports from the host's app.config
 // beside it, reports its login (with its process id) to the host, then answers each request the
-// host sends: authentication, a definition and speech for the text sent (computed from that
+// host sends: authentication (answered, and its outcome reported again as an AuthChanged event,
+// the way the host reads a login), a definition and speech for the text sent (computed from that
 // text, with no dictionary or voice behind them).
 using System;
 using System.Diagnostics;
@@ -40,6 +41,8 @@ class K3000SimulatorForRtw
             {
                 JObject request = JObject.Parse(Receive(client.GetStream()));
                 Send(Answer(request));
+                if ((string)request["action"] == "Authenticate")
+                    Send(new JObject { ["eventId"] = "AuthChanged", ["data"] = AuthData() });
             }
         }
     }

@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Text;
+using System.Threading;
 using K3LocalReadTheWebHost;
 using Microsoft.Win32;
 using Newtonsoft.Json.Linq;
@@ -26,58 +27,133 @@ namespace CSharpTests
             });
         }
 
-        static JObject Exchange(Process host, string request)
+        static void Send(Process host, string request)
         {
             byte[] bytes = Encoding.UTF8.GetBytes(request);
             Stream input = host.StandardInput.BaseStream;
             input.Write(BitConverter.GetBytes(bytes.Length), 0, 4);
             input.Write(bytes, 0, bytes.Length);
             input.Flush();
+        }
+
+        static JObject Exchange(Process host, string request)
+        {
+            Send(host, request);
+            return JObject.Parse(Encoding.UTF8.GetString(Frame(host)));
+        }
+
+        static byte[] Frame(Process host)
+        {
             Stream output = host.StandardOutput.BaseStream;
-            byte[] reply = Read(output, BitConverter.ToInt32(Read(output, 4), 0));
-            return JObject.Parse(Encoding.UTF8.GetString(reply));
+            return Read(output, BitConverter.ToInt32(Read(output, 4), 0));
         }
 
         static byte[] Read(Stream stream, int count)
         {
             var bytes = new byte[count];
             for (int read = 0, n; read < count; read += n)
-                Assert.True((n = stream.Read(bytes, read, count - read)) > 0, "the host closed its output");
+            {
+                var reading = stream.ReadAsync(bytes, read, count - read);
+                Assert.True(reading.Wait(30000), "no reply from the host");
+                Assert.True((n = reading.Result) > 0, "the host closed its output");
+            }
             return bytes;
+        }
+
+        /// <summary>
+        /// Runs the host as the browser starts it, with an install registered (the host looks it up
+        /// before it starts the main app's stand-in); a path registered here is removed again.
+        /// </summary>
+        static void RunHost(Action<Process> talk)
+        {
+            const string key = @"SOFTWARE\DALNELIO\Welnemex 3000\Installed";
+            bool registered;
+            using (var installed = Registry.LocalMachine.CreateSubKey(key))
+                if (registered = string.IsNullOrEmpty(installed.GetValue("ProgramPath") as string))
+                    installed.SetValue("ProgramPath", HostFolder);
+            try
+            {
+                using (Process host = StartHost(HostFolder))
+                {
+                    try { talk(host); }
+                    finally
+                    {
+                        host.StandardInput.Close();
+                        Assert.True(host.WaitForExit(20000));
+                    }
+                }
+            }
+            finally
+            {
+                if (registered)
+                    using (var installed = Registry.LocalMachine.CreateSubKey(key))
+                        installed.DeleteValue("ProgramPath");
+            }
         }
 
         [Fact]
         public void AnswersTheExtensionAndTalksToTheMainApp()
         {
-            using (var installed = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\DALNELIO\Welnemex 3000\Installed"))
-                if (string.IsNullOrEmpty(installed.GetValue("ProgramPath") as string))
-                    installed.SetValue("ProgramPath", HostFolder);
-            using (Process host = StartHost(HostFolder))
+            string log = Path.Combine(Path.GetTempPath(), "K3LocalReadTheWebHost.log");
+            long logStart = File.Exists(log) ? new FileInfo(log).Length : 0;
+            RunHost(host =>
             {
-                try
+                Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetApiInfo\",\"messageId\":\"1\"}")["data"]["RtwApiVersion"]);
+                Assert.Equal("NONE", (string)Exchange(host, "{\"action\":\"GetAuthenticationMethod\",\"messageId\":\"2\"}")["data"]["authenticationMethod"]);
+                JObject login = Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"3\",\"data\":{\"username\":\"ann\",\"password\":\"pw\"}}");
+                Assert.Equal("ann", (string)login["data"]["displayName"]);
+                Assert.Null(login["data"]["password"]);
+
+                // A request over 1 MB; its reply comes in chunks of at most 1 MB each, wrapper included.
+                string text = "cat " + new string('a', 1200 * 1000);
+                Send(host, "{\"action\":\"GetDefinition\",\"messageId\":\"4\",\"data\":{\"text\":\"" + text + "\"}}");
+                var joined = new StringBuilder();
+                JObject chunk;
+                do
                 {
-                    Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetApiInfo\",\"messageId\":\"1\"}")["data"]["RtwApiVersion"]);
-                    Assert.Equal("NONE", (string)Exchange(host, "{\"action\":\"GetAuthenticationMethod\",\"messageId\":\"2\"}")["data"]["authenticationMethod"]);
-                    JObject login = Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"3\",\"data\":{\"username\":\"ann\",\"password\":\"pw\"}}");
-                    Assert.Equal("ann", (string)login["data"]["displayName"]);
-                    Assert.Null(login["data"]["password"]);
-                    JObject definition = Exchange(host, "{\"action\":\"GetDefinition\",\"messageId\":\"4\",\"data\":{\"text\":\"cat\"}}");
-                    Assert.Equal("4", (string)definition["messageId"]);
-                    Assert.Contains("cat", (string)definition["data"]["definition"]);
-                    Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetSpeech\",\"messageId\":\"5\",\"data\":{\"text\":\"two words\"}}")["data"]["spokenWords"]);
-                    Assert.True((bool)Exchange(host, "{\"action\":\"Cancel\",\"messageId\":\"6\"}")["data"]["wasCanceled"]);
-                    Assert.Equal((int)RtwErrorCode.INVALID_MESSAGE, (int)Exchange(host, "{\"action\":\"GetApiInfo\"}")["error"]["code"]);
+                    byte[] frame = Frame(host);
+                    Assert.True(frame.Length <= 1048576, frame.Length + " bytes in one frame");
+                    chunk = JObject.Parse(Encoding.UTF8.GetString(frame));
+                    joined.Append((string)chunk["chunkData"]);
                 }
-                finally
-                {
-                    host.StandardInput.Close();
-                    Assert.True(host.WaitForExit(20000));
-                }
+                while ((int)chunk["chunkIndex"] + 1 < (int)chunk["chunkCount"]);
+                JObject definition = JObject.Parse(joined.ToString());
+                Assert.Equal("4", (string)definition["messageId"]);
+                Assert.Equal(text, (string)definition["data"]["text"]);
+                Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetSpeech\",\"messageId\":\"5\",\"data\":{\"text\":\"two words\"}}")["data"]["spokenWords"]);
+                Assert.True((bool)Exchange(host, "{\"action\":\"Cancel\",\"messageId\":\"6\"}")["data"]["wasCanceled"]);
+                Assert.Equal((int)RtwErrorCode.INVALID_MESSAGE, (int)Exchange(host, "{\"action\":\"GetApiInfo\"}")["error"]["code"]);
+            });
+            using (var reader = new StreamReader(new FileStream(log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+            {
+                reader.BaseStream.Seek(logStart, SeekOrigin.Begin);
+                Assert.Contains("Starting K3000 from K3000SimulatorForRtw.exe", reader.ReadToEnd());
             }
-            Assert.Contains("Starting K3000 from K3000SimulatorForRtw.exe", File.ReadAllText(LogWriterFile()));
         }
 
-        static string LogWriterFile() => Path.Combine(Path.GetTempPath(), "K3LocalReadTheWebHost.log");
+        [Fact]
+        public void RefusesRequestsWithoutALoginAndReportsBadLogins()
+        {
+            const string definition = "{\"action\":\"GetDefinition\",\"messageId\":\"1\",\"data\":{\"text\":\"cat\"}}";
+            RunHost(host =>
+            {
+                // Refused before any login; the host reports this failure twice.
+                Assert.Equal((int)RtwErrorCode.NO_K3_RESPONSE, (int)Exchange(host, definition)["error"]["code"]);
+                Assert.Equal((int)RtwErrorCode.NO_K3_RESPONSE, (int)JObject.Parse(Encoding.UTF8.GetString(Frame(host)))["error"]["code"]);
+                Assert.Equal((int)RtwErrorCode.AUTHORIZATION_FAILED, (int)Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"2\",\"data\":{\"username\":\"ann\",\"password\":\"\"}}")["error"]["code"]);
+                JObject login = Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"3\",\"data\":{\"username\":\"ann\",\"password\":\"pw\"}}");
+                Assert.True((bool)login["data"]["authenticated"]);
+                Assert.Equal("cat", (string)Exchange(host, definition)["data"]["text"]);
+
+                // A bad login after a good one ends the serving: once the host reads it, it closes the
+                // main app and refuses requests.
+                Assert.False((bool)Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"4\",\"data\":{\"username\":\"ann\",\"password\":\"\"}}")["data"]["authenticated"]);
+                int mainApp = (int)login["data"]["processId"];
+                for (int i = 0; i < 50 && Process.GetProcesses().Any(p => p.Id == mainApp); i++)
+                    Thread.Sleep(100);
+                Assert.Equal((int)RtwErrorCode.NO_K3_RESPONSE, (int)Exchange(host, definition)["error"]["code"]);
+            });
+        }
 
         [Fact]
         public void SetAndRemoveRegistryPointTheBrowsersAtTheManifests()
@@ -140,17 +216,15 @@ namespace CSharpTests
             var msg = new ReadTheWebMessage("{\"action\":\"GetDefinition\",\"messageId\":\"3\"}");
             Assert.Single(msg.GeneratedChunkedResponse(1000));
             msg.SetData(new { text = string.Concat(Enumerable.Repeat("\"é😀 quoted\" ", 40)) });
-            var chunks = msg.GeneratedChunkedResponse(100);
+            var chunks = msg.GeneratedChunkedResponse(200);
             Assert.True(chunks.Count > 5);
             foreach (JObject chunk in chunks)
             {
-                Assert.True(Encoding.UTF8.GetByteCount(JsonString((string)chunk["chunkData"])) <= 100);
+                Assert.True(Encoding.UTF8.GetByteCount(chunk.ToString(Newtonsoft.Json.Formatting.None)) <= 200);
                 Assert.Equal(chunks.Count, (int)chunk["chunkCount"]);
                 Assert.Equal("3", (string)chunk["messageId"]);
             }
             Assert.Equal(msg.ToString(), string.Concat(chunks.OrderBy(c => (int)c["chunkIndex"]).Select(c => (string)c["chunkData"])));
         }
-
-        static string JsonString(string s) => Newtonsoft.Json.JsonConvert.ToString(s).Trim('"');
     }
 }
