@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 ''' <summary>
 ''' Folders, file checks and the patch log. The install's folders come from the
 ''' SOFTWARE\DALNELIO\Welnemex 3000\Installed key, whose ProgramPath the Read The Web host also reads.
@@ -75,16 +73,22 @@ Public Module modDirUtils
         End Try
     End Sub
 
-    ''' <summary>A name ending in a backslash is a folder, so it is reported as no file.</summary>
+    ''' <summary>
+    ''' A name ending in a backslash is a folder, so it is reported as no file. Names such as
+    ''' "English\K3000Msg.txt" are tested with this system's folder separator.
+    ''' </summary>
     Public Function FileExists(ByVal fileName As String) As Boolean
-        Return Len(fileName) > 0 AndAlso Not fileName.EndsWith("\") AndAlso File.Exists(fileName)
+        Return Len(fileName) > 0 AndAlso Not fileName.EndsWith("\") AndAlso File.Exists(fileName.Replace("\"c, Path.DirectorySeparatorChar))
     End Function
 
     ''' <summary>
-    ''' Compares the file versions when both files have one, else their time stamps.
+    ''' Compares the file versions when both files have one, else their time stamps. Backslashes in
+    ''' the names are taken as this system's folder separator.
     ''' </summary>
     Public Function FileNewer(ByVal sourceFile As String, ByVal destFile As String) As FileVersionCompareResult
         Try
+            sourceFile = sourceFile.Replace("\"c, Path.DirectorySeparatorChar)
+            destFile = destFile.Replace("\"c, Path.DirectorySeparatorChar)
             If Not File.Exists(sourceFile) OrElse Not File.Exists(destFile) Then Return FileVersionCompareResult.NEWER_IN_SOURCE
             If String.Equals(Path.GetFullPath(sourceFile), Path.GetFullPath(destFile), StringComparison.OrdinalIgnoreCase) Then Return FileVersionCompareResult.NEWER_OR_SAME_IN_SOURCE
 

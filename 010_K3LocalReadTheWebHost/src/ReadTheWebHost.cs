@@ -505,11 +505,12 @@ namespace K3LocalReadTheWebHost
 
                 string path = string.Empty;
 
-                // Any argument count other than 2 falls back to the installed "readtheweb" folder.
-                // That folder is only a relative name if the install path is missing.
+                // Any argument count other than 2 falls back to the installed "ReadTheWeb" folder,
+                // where the patcher puts the host. That folder is only a relative name if the
+                // install path is missing.
                 if (args.Length != 2)
                 {
-                    path = Path.Combine(GetK3InstalledLocation(), "readtheweb");
+                    path = Path.Combine(GetK3InstalledLocation(), "ReadTheWeb");
                 }
                 else
                     path = args[1];

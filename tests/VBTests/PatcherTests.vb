@@ -1,13 +1,6 @@
 Imports Microsoft.Win32
 Imports PatcherCommon
 
-Namespace Global.Welnemex1000.DALNELIO.Common.Defs.VB
-    ' The version constant K1000Reflector looks for, as the main app declares it.
-    Public Class ProductDefs
-        Public Const K1000_PRODUCT_VERSION As String = "10.4"
-    End Class
-End Namespace
-
 Public Class PatcherTests
 
     Private Shared ReadOnly Repository As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."))
@@ -28,6 +21,7 @@ Public Class PatcherTests
     Public Sub PatchCopiesFilesIntoTheInstallLogsAndRecordsTheUpdate()
         SampleRun("-k3 Standard")
         Assert.True(File.Exists(Path.Combine(Install, "General", "License.txt")))
+        Assert.True(File.Exists(Path.Combine(Install, "English", "K3000Msg.txt")))
         Assert.True(File.Exists(Path.Combine(Install, "ReadTheWeb", "K3LocalReadTheWebHost.exe")))
         Assert.True(File.Exists(Path.Combine(Install, "Asms", "WordPredictionMapPatcher.exe")))
         Dim patchLog As String = File.ReadAllText(Path.Combine(Install, "DALNELIO Patch Log.txt"))
@@ -37,11 +31,18 @@ Public Class PatcherTests
         Assert.Contains("Status=Complete", record)
         Assert.Contains("Product=K3000", record)
         Assert.Contains("started with: -patch", File.ReadAllText(Path.Combine(Install, "Welnemex 3000.log")))
+        ' The browser host registered itself: the keys name the install's manifests, which name the install's host.
+        Dim readTheWeb As String = Path.Combine(Install, "ReadTheWeb")
+        Assert.Equal(Path.Combine(readTheWeb, "com.welnemexedu.k3000.readtheweb.chrome.json"), Registry.LocalMachine.OpenSubKey("SOFTWARE\Google\Chrome\NativeMessagingHosts\com.welnemexedu.k3000.readtheweb").GetValue(""))
+        Assert.Equal(Path.Combine(readTheWeb, "com.welnemexedu.k3000.readtheweb.firefox.json"), Registry.LocalMachine.OpenSubKey("SOFTWARE\Mozilla\NativeMessagingHosts\com.welnemexedu.k3000.readtheweb").GetValue(""))
+        Assert.Contains(readTheWeb & "\\K3LocalReadTheWebHost.exe", File.ReadAllText(Path.Combine(readTheWeb, "com.welnemexedu.k3000.readtheweb.chrome.json")))
     End Sub
 
     <Fact>
-    Public Sub WithNoInstallRegisteredNothingIsPatched()
-        SampleRun("--no-install -silent")
+    Public Sub WithNoInstallRegisteredThePatcherRefusesAndPatchesNothing()
+        Dim box As String = Path.Combine(Repository, "out", "patcher-run", "message-box.png")
+        Assert.Contains("The patcher showed a message box: " & box, SampleRun("--no-install"))
+        Assert.True(File.Exists(box))
         Assert.False(File.Exists(Path.Combine(Install, "DALNELIOPatchUpdate.dat")))
         Assert.False(Directory.Exists(Path.Combine(Install, "ReadTheWeb")))
         Assert.False(File.Exists(Path.Combine(Install, "Welnemex 3000.log")))
@@ -109,13 +110,20 @@ Public Class PatcherTests
     End Sub
 
     <Fact>
-    Public Sub ReflectorReadsTheProductVersionFromAnExeLoadedForReflectionOnly()
-        ' The temporary domain the reflector makes takes the test runner's folder as its base, so
-        ' here the exe is loaded the way its callback loads it.
-        Dim exe As Reflection.Assembly = Reflection.Assembly.ReflectionOnlyLoadFrom(GetType(PatcherTests).Assembly.Location)
-        Dim defs As Type = exe.GetType("Welnemex1000.DALNELIO.Common.Defs.VB.ProductDefs")
-        Assert.Equal("10.4", K1000Reflector.GetFieldValueAsStringForFieldName(defs, "K1000_PRODUCT_VERSION"))
-        Assert.Equal("", K1000Reflector.GetFieldValueAsStringForFieldName(defs, "MISSING"))
-        Assert.Equal("", K1000Reflector.GetK1000VersionUsingTempAppDomain(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "none.exe")))
+    Public Sub ReflectorReadsTheProductVersionOutOfAnExe()
+        Using t As New TestRun
+            ' An exe that declares the constant as the main app does and reads itself through the
+            ' reflector, so that the reflector's temporary domain starts in the exe's own folder.
+            Dim reflector As String = Path.Combine(t.Home, "PatcherCommon.dll")
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PatcherCommon.dll"), reflector)
+            Dim exe As String = Path.Combine(t.Home, "Welnemex 1000.exe")
+            Dim options As New CodeDom.Compiler.CompilerParameters({reflector}, exe) With {.GenerateExecutable = True}
+            Dim compiled = New Microsoft.CSharp.CSharpCodeProvider().CompileAssemblyFromSource(options,
+                "namespace Welnemex1000.DALNELIO.Common.Defs.VB { public static class ProductDefs { public const string K1000_PRODUCT_VERSION = ""10.4""; } }" &
+                "static class Program { static void Main(string[] args) { System.Console.Write(""[{0}]"", PatcherCommon.K1000Reflector.GetK1000VersionUsingTempAppDomain(args[0])); } }")
+            Assert.False(compiled.Errors.HasErrors)
+            Assert.Equal("[10.4]", t.Run(exe, """" & exe & """"))
+            Assert.EndsWith("[]", t.Run(exe, """" & Path.Combine(t.Home, "none.exe") & """"))
+        End Using
     End Sub
 End Class
