@@ -6,8 +6,9 @@ using CefSharp.WinForms;
 using KePubReaderControl;
 
 // Hosts ReaderControl on a form, loads a book and plays the reader page's messages through the
-// stand-in browser; the scripts the control sends back are printed as "[page] ...", speech as
-// "[voice] ...", and the control's diagnostics as "diag: ...".
+// stand-in browser, then asks for the book's chapters (the page's answer set beforehand); the
+// scripts the control sends back are printed as "[page] ...", speech as "[voice] ...", and the
+// control's diagnostics as "diag: ...".
 class Program
 {
     [STAThread]
@@ -46,6 +47,10 @@ class Program
         reader.UpdateHighlightColors(0x0000FF, 0x00FF00);
         reader.NextPage();
         reader.PreviousPage();
+        // The page's answer for the book's chapters, played as the page would give it.
+        page.SetScriptResult("getAllTextByChapter();", "[{\"title\":\"The Start\",\"text\":\"Once upon a time there was a reader.\"},{\"title\":\"The End\",\"text\":\"And the reader read on to the last page.\"}]");
+        foreach (ChapterData chapter in reader.GetAllTextByChapter())
+            Console.WriteLine("chapter: {0}: {1}...", chapter.Title, chapter.Text.Substring(0, Math.Min(20, chapter.Text.Length)));
         Application.DoEvents();
         form.Close();
         ReaderControl.ShutdownCef();

@@ -1,8 +1,10 @@
 // Stand-in for CefSharp and CefSharp.WinForms (the embedded Chromium renderer): only the members
 // the ePub reader control calls. No page is rendered: the browser is a plain Control that, once its
 // handle exists, raises its initialized, loading, title and main-frame-loaded events; scripts it
-// is asked to evaluate are written to standard output as "[page] script" and succeed with no
-// result; PostMessage raises JavascriptMessageReceived as the page's own messages would.
+// is asked to evaluate are written to standard output as "[page] script" and succeed with the
+// result its host has set for that script with SetScriptResult (no result otherwise), as the
+// page's own scripts would answer; PostMessage raises JavascriptMessageReceived as the page's own
+// messages would.
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
@@ -114,16 +116,19 @@ namespace CefSharp.WinForms
     {
         private sealed class MainFrame : IFrame
         {
+            public readonly Dictionary<string, object> ScriptResults = new Dictionary<string, object>();
+
             public bool IsMain => true;
 
             public Task<JavascriptResponse> EvaluateScriptAsync(string script)
             {
                 Console.WriteLine("[page] " + script);
-                return Task.FromResult(new JavascriptResponse { Success = true, Message = string.Empty });
+                ScriptResults.TryGetValue(script, out object result);
+                return Task.FromResult(new JavascriptResponse { Success = true, Message = string.Empty, Result = result });
             }
         }
 
-        private readonly IFrame _mainFrame = new MainFrame();
+        private readonly MainFrame _mainFrame = new MainFrame();
 
         public ChromiumWebBrowser(string address)
         {
@@ -145,6 +150,12 @@ namespace CefSharp.WinForms
         public event EventHandler<JavascriptMessageReceivedEventArgs> JavascriptMessageReceived;
 
         public IFrame GetMainFrame() => _mainFrame;
+
+        /// <summary>The result the page gives for this script, exactly as it is evaluated (e.g. "getAllText();").</summary>
+        public void SetScriptResult(string script, object result)
+        {
+            _mainFrame.ScriptResults[script] = result;
+        }
 
         /// <summary>Raises JavascriptMessageReceived as the page's CefSharp.PostMessage does.</summary>
         public void PostMessage(object message)

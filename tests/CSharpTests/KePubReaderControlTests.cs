@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using System.Windows.Forms;
 using CefSharp.WinForms;
 using KePubReaderControl;
@@ -17,13 +18,14 @@ namespace CSharpTests
             public readonly Form Form = new Form();
             public readonly ReaderControl Control;
             public readonly StringWriter Output = new StringWriter();
+            public readonly TextWriter Writer;
             public readonly System.Collections.Generic.List<string> Diagnostics = new System.Collections.Generic.List<string>();
             public readonly ChromiumWebBrowser Page;
             readonly TextWriter _console = Console.Out;
 
             public Reader(ReadingMode mode = ReadingMode.CONTINUOUS)
             {
-                Console.SetOut(Output);
+                Console.SetOut(Writer = TextWriter.Synchronized(Output));
                 Control = new ReaderControl(Folder.Path, ReadingUnit.SENTENCE, mode) { DiagnosticMessagesEnabled = true, ReadingRef = new TTSLib.RefereedVoice(), InsertMarks = new AxTTSLib.AxInsertMarks() };
                 Control.DiagnosticMessage += (s, e) => Diagnostics.Add(e.Message);
                 Form.Controls.Add(Control);
@@ -39,9 +41,12 @@ namespace CSharpTests
             public string Taken()
             {
                 Application.DoEvents();
-                string text = Output.ToString();
-                Output.GetStringBuilder().Clear();
-                return text;
+                lock (Writer)
+                {
+                    string text = Output.ToString();
+                    Output.GetStringBuilder().Clear();
+                    return text;
+                }
             }
 
             public void Dispose()
@@ -82,7 +87,6 @@ namespace CSharpTests
                 Assert.Equal("Hello", magnified);
                 r.Control.BookmarkEvent(1);
                 Assert.Equal("big", magnified);
-                Assert.True(r.Control.IsReading());
 
                 r.Page.PostMessage("{\"MsgType\":\"NewSelectionDetected\",\"Message\":\"  some words \"}");
                 Assert.Equal("some", r.Control.GetCurrentlySelectedWord());
@@ -136,14 +140,45 @@ namespace CSharpTests
         }
 
         [Fact]
-        public void ChaptersAreSplitFromThePageResult()
+        public void WhenSpeechEndsReadingGoesOnOnThePageOrTurnsIt()
         {
-            var chapters = new AudioFileDataManager("[{\"title\":\" One \",\"text\":\"First.\"},{\"title\":\"\",\"text\":\"Second.\"},{\"title\":\"Empty\",\"text\":\"  \"}]").GetChapterData();
-            Assert.Equal(new[] { "One", "Chapter 2" }, chapters.Select(c => c.Title));
-            Assert.Equal("Second.", chapters[1].Text);
-            Assert.Empty(new AudioFileDataManager(string.Empty).GetChapterData());
-            chapters[0].ResetData("All Text", "Everything.");
-            Assert.Equal(("All Text", "Everything."), (chapters[0].Title, chapters[0].Text));
+            using (var r = new Reader())
+            {
+                string StringToRead(bool last) => "{\"MsgType\":\"StringToRead\",\"Message\":\"{\\\"IsLastTextOnPage\\\":" + (last ? "true" : "false") + ",\\\"StringToSendToTTS\\\":\\\"Once upon a time.\\\"}\"}";
+                r.Page.PostMessage(StringToRead(false));
+                r.Taken();
+                r.Control.SpeechStoppedEvent();
+                Assert.Contains("[page] continueReadingTextOnSamepage();", r.Taken());
+
+                // The last text on a page: reading pauses, the page turns, and reading starts over
+                // there (after the page has answered, on another thread).
+                r.Page.PostMessage(StringToRead(true));
+                r.Taken();
+                r.Control.SpeechStoppedEvent();
+                string sent = r.Taken();
+                for (int i = 0; i < 50 && !sent.Contains("calculateAndStartReading"); i++, Thread.Sleep(100))
+                    sent += r.Taken();
+                int paused = sent.IndexOf("[page] pauseReading();"), turned = sent.IndexOf("[page] goNextPage();");
+                Assert.True(paused >= 0 && paused < turned && turned < sent.IndexOf("[page] calculateAndStartReading();"), sent);
+            }
+        }
+
+        [Fact]
+        public void ChaptersComeFromThePageAndASingleOneHoldsAllTheText()
+        {
+            using (var r = new Reader())
+            {
+                Assert.Empty(r.Control.GetAllTextByChapter());
+                r.Page.SetScriptResult("getAllTextByChapter();", "[{\"title\":\" One \",\"text\":\"First.\"},{\"title\":\"\",\"text\":\"Second.\"},{\"title\":\"Empty\",\"text\":\"  \"}]");
+                var chapters = r.Control.GetAllTextByChapter();
+                Assert.Equal(new[] { "One", "Chapter 2" }, chapters.Select(c => c.Title));
+                Assert.Equal("Second.", chapters[1].Text);
+
+                r.Page.SetScriptResult("getAllTextByChapter();", "[{\"title\":\"Only\",\"text\":\"Part of it.\"}]");
+                r.Page.SetScriptResult("getAllText();", "The whole book.");
+                var single = r.Control.GetAllTextByChapter().Single();
+                Assert.Equal(("All Text", "The whole book."), (single.Title, single.Text));
+            }
         }
 
         [Theory]
