@@ -50,9 +50,6 @@ namespace WebServiceProxy
         public int MajorVersionNumber { get; set; }
         public int MinorVersionNumber { get; set; }
 
-        /// <summary>The error of the last call.</summary>
-        public WebProxyErrorCode LastError { get; private set; }
-
         public void Dispose()
         {
             if (_client == null)
@@ -165,7 +162,6 @@ namespace WebServiceProxy
             }
             if (error == WebProxyErrorCode.SessionHasExpired)
                 SessionId = null;
-            LastError = error;
             if (response != null)
             {
                 response.ErrorCode = error;

@@ -137,5 +137,28 @@ namespace CSharpTests
             }
             finally { timeLock.CleanDemoVersionRegistryStuff(); }
         }
+
+        [Fact]
+        public void TimeLockControlRaisesDemoExpiredOnlyPastTheTrialAndThenStops()
+        {
+            using (var control = new KTimeLockControl { Product = "GarraDor test " + System.Guid.NewGuid(), DaysInTrialPeriod = 30 })
+            {
+                int expired = 0;
+                control.OnDemoExpired += (s, e) => expired++;
+                try
+                {
+                    control.Timelock.SetFirstRuntimeToNDaysBeforeToday(29);
+                    control.Start();
+                    control.CheckDemoExpirationStatus();
+                    Assert.Equal(0, expired);
+                    Assert.True(control.IsTimerRunning);
+                    control.Timelock.SetFirstRuntimeToNDaysBeforeToday(31);
+                    control.CheckDemoExpirationStatus();
+                    Assert.Equal(1, expired);
+                    Assert.False(control.IsTimerRunning);
+                }
+                finally { control.Timelock.CleanDemoVersionRegistryStuff(); }
+            }
+        }
     }
 }

@@ -9,7 +9,10 @@ using Xunit;
 
 namespace CSharpTests
 {
-    /// <summary>The backend stand-in, running for the tests with three users.</summary>
+    /// <summary>
+    /// The backend stand-in, running for the tests with three users on a port of their own (its
+    /// config is a copy of the tests' App.config).
+    /// </summary>
     public sealed class FireflyBackendProcess : IDisposable
     {
         readonly Process _backend;
@@ -35,7 +38,8 @@ namespace CSharpTests
 
     public class WebServiceProxyTests : IClassFixture<FireflyBackendProcess>
     {
-        static WebServiceApi Api() => new WebServiceApi(WebServiceApi.DefaultAddress) { UserAgent = "tests", MajorVersionNumber = 20, MinorVersionNumber = 19 };
+        // The address of the tests' own backend, from the FireflyEndpointAddress setting both read.
+        static WebServiceApi Api() => new WebServiceApi() { UserAgent = "tests", MajorVersionNumber = 20, MinorVersionNumber = 19 };
 
         [Fact]
         public void UserFilesTravelThroughASession()
@@ -82,7 +86,6 @@ namespace CSharpTests
             {
                 Assert.Equal(WebProxyErrorCode.SessionHasExpired, api.KeepSessionAlive().ErrorCode);
                 Assert.False(api.UpdatePreferences("ann", typeof(WebServiceProxyTests).Assembly.Location));
-                Assert.Equal(WebProxyErrorCode.SessionHasExpired, api.LastError);
                 api.Login("ann", "pw", KWSLoginRequestLicenseType.StandAlone);
                 api.Logout();
                 Assert.Equal(WebProxyErrorCode.SessionHasExpired, api.Logout().ErrorCode);

@@ -10,11 +10,7 @@ Public Class PatcherTests
         Dim start As New ProcessStartInfo("bash", Path.Combine(Repository, "002_patcher", "sample-run.sh") & " " & arguments)
         start.UseShellExecute = False
         start.RedirectStandardOutput = True
-        Using p As Process = Process.Start(start)
-            Dim output As String = p.StandardOutput.ReadToEnd()
-            Assert.True(p.WaitForExit(120000))
-            Return output
-        End Using
+        Return TestRun.OutputWithin(Process.Start(start), 120000)
     End Function
 
     <Fact>

@@ -24,10 +24,22 @@ Public NotInheritable Class TestRun
         For Each pair As String In environment
             start.EnvironmentVariables(pair.Split("="c)(0)) = pair.Substring(pair.IndexOf("="c) + 1)
         Next
-        Using p As Process = Process.Start(start)
-            Dim output As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
-            If Not p.WaitForExit(60000) Then p.Kill()
-            Return output
+        Return OutputWithin(Process.Start(start), 60000)
+    End Function
+
+    ''' <summary>
+    ''' What the program writes, once it has ended; a program still running after the limit (say,
+    ''' stopped on a message box) is killed and the test fails.
+    ''' </summary>
+    Public Shared Function OutputWithin(ByVal p As Process, ByVal milliseconds As Integer) As String
+        Using p
+            Dim output = p.StandardOutput.ReadToEndAsync()
+            Dim errors = If(p.StartInfo.RedirectStandardError, p.StandardError.ReadToEndAsync(), Threading.Tasks.Task.FromResult(""))
+            If Not p.WaitForExit(milliseconds) Then
+                p.Kill()
+                Assert.Fail(String.Format("{0} {1} did not end within {2} ms", p.StartInfo.FileName, p.StartInfo.Arguments, milliseconds))
+            End If
+            Return output.Result & errors.Result
         End Using
     End Function
 
