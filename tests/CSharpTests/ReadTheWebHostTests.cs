@@ -39,8 +39,10 @@ namespace CSharpTests
         static JObject Exchange(Process host, string request)
         {
             Send(host, request);
-            return JObject.Parse(Encoding.UTF8.GetString(Frame(host)));
+            return Reply(host);
         }
+
+        static JObject Reply(Process host) => JObject.Parse(Encoding.UTF8.GetString(Frame(host)));
 
         static byte[] Frame(Process host)
         {
@@ -139,7 +141,7 @@ namespace CSharpTests
             {
                 // Refused before any login; the host reports this failure twice.
                 Assert.Equal((int)RtwErrorCode.NO_K3_RESPONSE, (int)Exchange(host, definition)["error"]["code"]);
-                Assert.Equal((int)RtwErrorCode.NO_K3_RESPONSE, (int)JObject.Parse(Encoding.UTF8.GetString(Frame(host)))["error"]["code"]);
+                Assert.Equal((int)RtwErrorCode.NO_K3_RESPONSE, (int)Reply(host)["error"]["code"]);
                 Assert.Equal((int)RtwErrorCode.AUTHORIZATION_FAILED, (int)Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"2\",\"data\":{\"username\":\"ann\",\"password\":\"\"}}")["error"]["code"]);
                 JObject login = Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"3\",\"data\":{\"username\":\"ann\",\"password\":\"pw\"}}");
                 Assert.True((bool)login["data"]["authenticated"]);

@@ -10,6 +10,7 @@ Public Class PatcherTests
         Dim start As New ProcessStartInfo("bash", Path.Combine(Repository, "002_patcher", "sample-run.sh") & " " & arguments)
         start.UseShellExecute = False
         start.RedirectStandardOutput = True
+        start.RedirectStandardError = True
         Return TestRun.OutputWithin(Process.Start(start), 120000)
     End Function
 

@@ -34,7 +34,7 @@ Public NotInheritable Class TestRun
     Public Shared Function OutputWithin(ByVal p As Process, ByVal milliseconds As Integer) As String
         Using p
             Dim output = p.StandardOutput.ReadToEndAsync()
-            Dim errors = If(p.StartInfo.RedirectStandardError, p.StandardError.ReadToEndAsync(), Threading.Tasks.Task.FromResult(""))
+            Dim errors = p.StandardError.ReadToEndAsync()
             If Not p.WaitForExit(milliseconds) Then
                 p.Kill()
                 Assert.Fail(String.Format("{0} {1} did not end within {2} ms", p.StartInfo.FileName, p.StartInfo.Arguments, milliseconds))
