@@ -121,6 +121,7 @@ Public Class PatcherTests
             Assert.False(compiled.Errors.HasErrors)
             Assert.Equal("[10.4]", t.Run(exe, """" & exe & """"))
             Assert.EndsWith("[]", t.Run(exe, """" & Path.Combine(t.Home, "none.exe") & """"))
+            Assert.Equal("", K1000Reflector.GetFieldValueAsStringForFieldName(GetType(PatcherTests), "MISSING"))
         End Using
     End Sub
 End Class
