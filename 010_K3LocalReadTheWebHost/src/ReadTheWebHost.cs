@@ -63,6 +63,11 @@ namespace K3LocalReadTheWebHost
         /// added by GeneratedChunkedResponse.
         /// </summary>
         private static int _maxMessageToWebAppMessageSize = 1048500; //Chrome message from web-extension must be 1 MB=1048576 or less so Max length = 1 MB - chunkMsgtotal.length - 1 MB includes some overhead extra
+        /// <summary>
+        /// Held while a message's frames are written, so the listener thread and the main thread
+        /// never write to stdout at the same time.
+        /// </summary>
+        private static readonly object _webAppOutputLock = new object();
         private const int _apiVersion = 2; //This is the version of this RTW host NOT the K3000 version.
         /// <summary>
         /// Used as both the connection retry limit and the number of 2-second waits for K3 to
@@ -233,8 +238,7 @@ namespace K3LocalReadTheWebHost
 
 
             // Handlers that already replied successfully leave HasError false, so only error
-            // replies are sent from here. SendMessageToK3 can send its own error first, so some
-            // failures may be reported twice.
+            // replies are sent from here.
             if (msg.HasError)
                 SendMessageToWebApp(msg);
         }
@@ -300,7 +304,15 @@ namespace K3LocalReadTheWebHost
                 {
                     #region launch K3 with user credentials in cmdline
                     //Start K3Local
-                    StartK3Process(msg);
+                    try
+                    {
+                        StartK3Process(msg);
+                    }
+                    catch (InvalidOperationException e)
+                    {
+                        msg.SetError((int)RtwErrorCode.NO_K3_AVAILABLE, e.Message);
+                        return;
+                    }
 
                     if (_userAuthReceivedFalse)
                     {
@@ -409,6 +421,7 @@ namespace K3LocalReadTheWebHost
 
             Log(LogWriter.LogEventType.DEBUG, "There were {0} Chunked Responses Generated.", chunkMessages.Count);
 
+            lock (_webAppOutputLock)
             foreach (JObject chunk in chunkMessages)
             {
                 //Extension is expecting a Stream of UTF8 encoding.
@@ -596,6 +609,7 @@ namespace K3LocalReadTheWebHost
                 if (subKey != null)
                 {
                     installedPath = subKey.GetValue("", string.Empty).ToString();
+                    subKey.Close();
                     if (!string.IsNullOrEmpty(installedPath))
                     {
                         // The App Paths default value is the full exe path, so only its folder is
@@ -612,7 +626,10 @@ namespace K3LocalReadTheWebHost
                 {
                     subKey = baseKey.OpenSubKey(@"Software\DALNELIO\Welnemex 3000\Installed");
                     if (subKey != null)
+                    {
                         installedPath = subKey.GetValue("ProgramPath", string.Empty).ToString();
+                        subKey.Close();
+                    }
 
                     if (!string.IsNullOrEmpty(installedPath))
                         break;
@@ -626,7 +643,6 @@ namespace K3LocalReadTheWebHost
             if (!string.IsNullOrEmpty(ApplicationSettingsHelper.DebugK3Location))
                 installedPath = ApplicationSettingsHelper.DebugK3Location;
 
-            // Only the base keys are closed. The opened subkeys are left for the finalizer.
             foreach (RegistryKey baseKey in baseKeys)
                 baseKey.Close();
 
@@ -916,7 +932,6 @@ namespace K3LocalReadTheWebHost
                 if (!ignoreExistingK3Check)
                     Log(LogWriter.LogEventType.ERROR, message);
                 msg.SetError((int)RtwErrorCode.NO_K3_RESPONSE, message);
-                SendMessageToWebApp(msg);
             }
         }
 
@@ -942,7 +957,7 @@ namespace K3LocalReadTheWebHost
             string response = "OK";
 
             #region Debug stuff
-            Log(LogWriter.LogEventType.DEBUG, "Message :  {0}", message);
+            Log(LogWriter.LogEventType.DEBUG, "Message :  {0}", new ReadTheWebMessage(message).ToLogString());
             #endregion
 
             byte[] bytes = PrepareK3Message(message);
@@ -1049,7 +1064,14 @@ namespace K3LocalReadTheWebHost
 
                     // Acknowledged before any processing, so K3 is not blocked while the extension
                     // is written to.
-                    tcpConnection.Client.Send(PrepareK3Message("ACK"));
+                    try
+                    {
+                        tcpConnection.Client.Send(PrepareK3Message("ACK"));
+                    }
+                    catch (SocketException e)
+                    {
+                        Log(LogWriter.LogEventType.EXCEPTION, "IncomingK3MessageHandler - ACK not sent ({0}): {1}", e.SocketErrorCode, e.Message);
+                    }
                     tcpConnection.Close();
 
                     // For AuthChanged events, TestForRunningK3Process runs here for its side

@@ -63,19 +63,17 @@ namespace CSharpTests
         }
 
         /// <summary>
-        /// Runs the host as the browser starts it, with an install registered (the host looks it up
-        /// before it starts the main app's stand-in); a path registered here is removed again.
+        /// Runs the host from its folder as the browser starts it, with an install registered there
+        /// (the host looks it up before it starts the main app's stand-in) or none; the path found
+        /// before is put back.
         /// </summary>
-        static void RunHost(Action<Process> talk)
+        static void RunHost(Action<Process> talk, string folder = null, bool installed = true)
         {
-            const string key = @"SOFTWARE\DALNELIO\Welnemex 3000\Installed";
-            bool registered;
-            using (var installed = Registry.LocalMachine.CreateSubKey(key))
-                if (registered = string.IsNullOrEmpty(installed.GetValue("ProgramPath") as string))
-                    installed.SetValue("ProgramPath", HostFolder);
+            folder = folder ?? HostFolder;
+            object programPath = SetProgramPath(installed ? folder : null);
             try
             {
-                using (Process host = StartHost(HostFolder))
+                using (Process host = StartHost(folder))
                 {
                     try { talk(host); }
                     finally
@@ -87,17 +85,46 @@ namespace CSharpTests
             }
             finally
             {
-                if (registered)
-                    using (var installed = Registry.LocalMachine.CreateSubKey(key))
-                        installed.DeleteValue("ProgramPath");
+                SetProgramPath(programPath);
             }
         }
+
+        static object SetProgramPath(object value)
+        {
+            using (var installed = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\DALNELIO\Welnemex 3000\Installed"))
+            {
+                object previous = installed.GetValue("ProgramPath");
+                if (value == null)
+                    installed.DeleteValue("ProgramPath", false);
+                else
+                    installed.SetValue("ProgramPath", value);
+                return previous;
+            }
+        }
+
+        static void CopyHost(string folder)
+        {
+            foreach (string file in Directory.GetFiles(HostFolder))
+                File.Copy(file, Path.Combine(folder, Path.GetFileName(file)));
+        }
+
+        static long LogLength(string log) => File.Exists(log) ? new FileInfo(log).Length : 0;
+
+        static string LogSince(string log, long start)
+        {
+            using (var reader = new StreamReader(new FileStream(log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+            {
+                reader.BaseStream.Seek(start, SeekOrigin.Begin);
+                return reader.ReadToEnd();
+            }
+        }
+
+        static readonly string Log = Path.Combine(Path.GetTempPath(), "K3LocalReadTheWebHost.log");
 
         [Fact]
         public void AnswersTheExtensionAndTalksToTheMainApp()
         {
-            string log = Path.Combine(Path.GetTempPath(), "K3LocalReadTheWebHost.log");
-            long logStart = File.Exists(log) ? new FileInfo(log).Length : 0;
+            long logStart = LogLength(Log);
             RunHost(host =>
             {
                 Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetApiInfo\",\"messageId\":\"1\"}")["data"]["RtwApiVersion"]);
@@ -107,13 +134,19 @@ namespace CSharpTests
                 Assert.Null(login["data"]["password"]);
 
                 // A request over 1 MB; its reply comes in chunks of at most 1 MB each, wrapper included.
+                // A reply the host makes while it writes them waits until they are written.
                 string text = "cat " + new string('a', 1200 * 1000);
                 Send(host, "{\"action\":\"GetDefinition\",\"messageId\":\"4\",\"data\":{\"text\":\"" + text + "\"}}");
+                Stream output = host.StandardOutput.BaseStream;
+                int length = BitConverter.ToInt32(Read(output, 4), 0);
+                Send(host, "{\"action\":\"GetApiInfo\",\"messageId\":\"5\"}");
+                Thread.Sleep(500);
                 var joined = new StringBuilder();
                 JObject chunk;
                 do
                 {
-                    byte[] frame = Frame(host);
+                    byte[] frame = length > 0 ? Read(output, length) : Frame(host);
+                    length = 0;
                     Assert.True(frame.Length <= 1048576, frame.Length + " bytes in one frame");
                     chunk = JObject.Parse(Encoding.UTF8.GetString(frame));
                     joined.Append((string)chunk["chunkData"]);
@@ -122,14 +155,32 @@ namespace CSharpTests
                 JObject definition = JObject.Parse(joined.ToString());
                 Assert.Equal("4", (string)definition["messageId"]);
                 Assert.Equal(text, (string)definition["data"]["text"]);
+                Assert.Equal("5", (string)Reply(host)["messageId"]);
                 Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetSpeech\",\"messageId\":\"5\",\"data\":{\"text\":\"two words\"}}")["data"]["spokenWords"]);
                 Assert.True((bool)Exchange(host, "{\"action\":\"Cancel\",\"messageId\":\"6\"}")["data"]["wasCanceled"]);
                 Assert.Equal((int)RtwErrorCode.INVALID_MESSAGE, (int)Exchange(host, "{\"action\":\"GetApiInfo\"}")["error"]["code"]);
             });
-            using (var reader = new StreamReader(new FileStream(log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+            Assert.Contains("Starting K3000 from K3000SimulatorForRtw.exe", LogSince(Log, logStart));
+        }
+
+        [Fact]
+        public void WithoutAnInstallALoginIsRefusedAndItsPasswordIsNotLogged()
+        {
+            using (var folder = new TestFolder())
             {
-                reader.BaseStream.Seek(logStart, SeekOrigin.Begin);
-                Assert.Contains("Starting K3000 from K3000SimulatorForRtw.exe", reader.ReadToEnd());
+                CopyHost(folder.Path);
+                string config = Path.Combine(folder.Path, "K3LocalReadTheWebHost.exe.config");
+                File.WriteAllText(config, File.ReadAllText(config).Replace("<value>Info</value>", "<value>Debug</value>"));
+                long logStart = LogLength(Log);
+                RunHost(host =>
+                {
+                    JObject login = Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"1\",\"data\":{\"username\":\"ann\",\"password\":\"secret-word\"}}");
+                    Assert.Equal((int)RtwErrorCode.NO_K3_AVAILABLE, (int)login["error"]["code"]);
+                    Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetApiInfo\",\"messageId\":\"2\"}")["data"]["RtwApiVersion"]);
+                }, folder.Path, installed: false);
+                string logged = LogSince(Log, logStart);
+                Assert.Contains("\"username\":\"ann\"", logged);
+                Assert.DoesNotContain("secret-word", logged);
             }
         }
 
@@ -139,9 +190,8 @@ namespace CSharpTests
             const string definition = "{\"action\":\"GetDefinition\",\"messageId\":\"1\",\"data\":{\"text\":\"cat\"}}";
             RunHost(host =>
             {
-                // Refused before any login; the host reports this failure twice.
+                // Refused before any login, with one reply.
                 Assert.Equal((int)RtwErrorCode.NO_K3_RESPONSE, (int)Exchange(host, definition)["error"]["code"]);
-                Assert.Equal((int)RtwErrorCode.NO_K3_RESPONSE, (int)Reply(host)["error"]["code"]);
                 Assert.Equal((int)RtwErrorCode.AUTHORIZATION_FAILED, (int)Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"2\",\"data\":{\"username\":\"ann\",\"password\":\"\"}}")["error"]["code"]);
                 JObject login = Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"3\",\"data\":{\"username\":\"ann\",\"password\":\"pw\"}}");
                 Assert.True((bool)login["data"]["authenticated"]);
@@ -162,8 +212,7 @@ namespace CSharpTests
         {
             using (var folder = new TestFolder())
             {
-                foreach (string file in Directory.GetFiles(HostFolder))
-                    File.Copy(file, Path.Combine(folder.Path, Path.GetFileName(file)));
+                CopyHost(folder.Path);
                 // Mono caches a key this process has opened, so each key is opened once, after the
                 // host has changed it.
                 const string chromeKey = @"SOFTWARE\Google\Chrome\NativeMessagingHosts\com.welnemexedu.k3000.readtheweb";
