@@ -91,13 +91,54 @@ namespace CSharpTests
                 Assert.Equal("a small pet", description);
                 Assert.Equal("kitten", engine.FirstRelatedWord("animals", "cat"));
                 Assert.Equal("feline", engine.NextRelatedWord());
-                engine.AddEntryToWordList("animals", "dog", "a; loyal pet", "puppy", true);
+                engine.AddEntryToWordList("animals", "dog", "a; loyal #1 pet \\", "puppy", true);
                 Assert.True(engine.SaveWordList("animals", folder.File("saved.txt")));
                 var reloaded = new WordPredictionEngine();
                 Assert.True(reloaded.LoadWordList("animals", folder.File("saved.txt"), true), reloaded.ErrorMessage);
                 Assert.True(reloaded.GetWordDescription("animals", "dog", out description));
-                Assert.Equal("a; loyal pet", description);
+                Assert.Equal("a; loyal #1 pet \\", description);
+                Assert.Equal("puppy", reloaded.FirstRelatedWord("animals", "dog"));
             }
+        }
+
+        [Fact]
+        public void RemovingFromAWordListKeepsWordsInUse()
+        {
+            using (var folder = new TestFolder())
+            {
+                var engine = Load(folder);
+                Assert.True(engine.LoadWordList("animals", folder.File("list.txt", "WordList file version 1\ncat; a small pet\ndog; a loyal pet\n"), true), engine.ErrorMessage);
+                engine.AddEntryToWordList("animals", "fish", "it swims", string.Empty, true);
+                engine.RemoveEntryFromWordList("animals", "fish");
+                Assert.Equal(12, engine.GetSingleWordFrequency("fish"));
+                engine.RemoveEntryFromWordList("animals", "dog");
+                Assert.Empty(Predict(engine, "do"));
+
+                // A list is unloaded by its name in any case.
+                engine.UnloadWordList("ANIMALS");
+                Assert.Equal(0, engine.WordListWordsCount("animals"));
+                Assert.Empty(Predict(engine, "ca"));
+            }
+        }
+
+        [Fact]
+        public void AFrequencyLineBeforeAnySectionIsNotKept()
+        {
+            using (var folder = new TestFolder())
+            {
+                var data = new Welnemex.WordPredictionCommonCode.WordFrequencyData();
+                data.LoadFromFile(folder.File("words.txt", Words.Replace("[VERSION]\n2\n", "[VERSION]\n2\nnote 4\n")));
+                data.SaveToFile(folder.File("saved.txt"));
+                var reloaded = new Welnemex.WordPredictionCommonCode.WordFrequencyData();
+                reloaded.LoadFromFile(folder.File("saved.txt"));
+                Assert.Equal(9, reloaded.Data.Count);
+            }
+        }
+
+        [Fact]
+        public void PayloadStatsOfAnEmptyTrieAreZero()
+        {
+            Assert.StartsWith("Count: 0 Sum: 0", new Welnemex.WordPredictionCommonCode.WordPredictionTrieNode().GetPayloadStats());
         }
 
         [Theory]

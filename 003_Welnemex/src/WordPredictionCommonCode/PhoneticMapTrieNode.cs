@@ -19,7 +19,7 @@ namespace Welnemex.WordPredictionCommonCode
 
         public PhoneticMapPayload Payload { get; set; }
 
-        public bool HasSubstitueSounds { get { return Payload != null && Payload.SubstitueSounds != null; } }
+        public bool HasSubstitueSounds { get { return Payload != null && Payload.SubstitueSounds.Count > 0; } }
 
         #endregion Properties
 

@@ -18,6 +18,7 @@ namespace Welnemex.WordPredictionCommonCode
         public void Clear()
         {
             Data.Clear();
+            _fileVersion = 0;
         }
 
         /// <summary>

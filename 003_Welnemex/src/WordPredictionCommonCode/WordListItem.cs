@@ -75,6 +75,8 @@ namespace Welnemex.WordPredictionCommonCode
 
         private string EscapeString(string s)
         {
+            s = s.Replace("\\", "\\\\");
+            s = s.Replace("#", "\\#");
             s = s.Replace(";", "\\;");
             s = s.Replace("\"", "\\\"");
 
@@ -89,11 +91,11 @@ namespace Welnemex.WordPredictionCommonCode
             if (version >= 1)
             {
 
-                //Remove any comments from the dataline.
-                int comment = dataline.IndexOf('#');
-                if (comment >= 0)
+                //Remove any comments from the dataline: a "#" after an even number of backslashes.
+                Match comment = Regex.Match(dataline, "(?<!\\\\)(?:\\\\\\\\)*#");
+                if (comment.Success)
                 {
-                    dataline = dataline.Substring(0, comment);
+                    dataline = dataline.Substring(0, comment.Index + comment.Length - 1);
                 }
 
                 //If the dataline is empty, skip it.
@@ -117,7 +119,7 @@ namespace Welnemex.WordPredictionCommonCode
 
                 */
 
-                String[] bits = Regex.Split(dataline, "(?<!\\\\);");
+                String[] bits = Regex.Split(dataline, "(?<=(?<!\\\\)(?:\\\\\\\\)*);");
 
                 if (bits.Length == 0)
                 {
@@ -141,8 +143,7 @@ namespace Welnemex.WordPredictionCommonCode
                     Description = bits[1].Trim();
                     // Unescaping reverses EscapeString, so a definition survives a save and reload
                     // unchanged.
-                    Description = Description.Replace("\\;", ";"); 
-                    Description = Description.Replace("\\\"", "\"");
+                    Description = Regex.Replace(Description, "\\\\([\\\\;\"#])", "$1");
                 }
 
                 if (bits.Count() == 3)

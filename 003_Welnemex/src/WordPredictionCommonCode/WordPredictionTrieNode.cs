@@ -330,11 +330,10 @@ namespace Welnemex.WordPredictionCommonCode
             var freqEnumerable = wordFrequencies.Values.Where(x => x.WordFrequency != 0).Select(x => x.WordFrequency);
             var freqCount = freqEnumerable.Count();
             var freqSum = freqEnumerable.Sum(x => x);
-            // With no non-zero frequencies freqCount is 0 and Decimal.Divide throws
-            // DivideByZeroException.
-            var freqMean = Decimal.Divide(freqSum, freqCount);
+            // With no non-zero frequencies freqCount is 0, and the mean and deviation are 0.
+            var freqMean = freqCount == 0 ? 0 : Decimal.Divide(freqSum, freqCount);
             var freqEnumerableModSum = freqEnumerable.Select(x => Math.Pow((double)(x - freqMean), 2)).Sum(x => x);
-            var freqEnumerableSumMod = freqEnumerableModSum / freqCount;
+            var freqEnumerableSumMod = freqCount == 0 ? 0 : freqEnumerableModSum / freqCount;
             var stdDev = (decimal)Math.Round(Math.Sqrt(freqEnumerableSumMod), MidpointRounding.AwayFromZero);
             var defaultWordFrequency = (int)(freqMean + stdDev);
 
@@ -343,8 +342,8 @@ namespace Welnemex.WordPredictionCommonCode
         }
 
         /// <summary>
-        /// A null or empty name removes every word list; otherwise only the named one, compared
-        /// case-sensitively here though collection ignores case.
+        /// A null or empty name removes every word list; otherwise only the named one, ignoring
+        /// case.
         /// </summary>
         public void UnloadWordList(string wordListName)
         {
@@ -358,9 +357,9 @@ namespace Welnemex.WordPredictionCommonCode
                 {
                     wordFrequencies[pair].WordListNames.Clear();
                 }
-                else if (wordFrequencies[pair].WordListNames.Contains(wordListName))
+                else
                 {
-                    wordFrequencies[pair].WordListNames.Remove(wordListName);
+                    wordFrequencies[pair].WordListNames.RemoveAll(x => x.Equals(wordListName, StringComparison.InvariantCultureIgnoreCase));
                 }
 
                 // A word is deleted only once it belongs to no list and was never used in
@@ -546,7 +545,9 @@ namespace Welnemex.WordPredictionCommonCode
             if (node != null && node.Payload != null)
             {
                 node.Payload.RemoveFromWordList(wordListName);
-                if (node.Payload.WordListNames.Count == 0)
+                // As in UnloadWordList, a word used in prediction that did not come from a list
+                // stays.
+                if (node.Payload.WordListNames.Count == 0 && (node.Payload.AddedFromWordList || node.Payload.WordFrequency <= 0))
                 {
                     DeleteWord(word);
                 }
@@ -616,7 +617,7 @@ namespace Welnemex.WordPredictionCommonCode
                 results.Clear();
                 results.AddRange(enumerable);
             }
-            else
+            else if (enumerable.Any())
             {
                 // With several spellings, for example "the" and "The", their pairs are merged into
                 // one new payload stored under the lower-cased word.

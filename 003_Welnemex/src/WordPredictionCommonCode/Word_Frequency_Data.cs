@@ -161,15 +161,17 @@ namespace Welnemex.WordPredictionCommonCode
                             throw new InvalidDataException(string.Format("An invalid file version was found: {0}", _version));
 
                         // After the version line, the state goes back to Unknown, so any data line
-                        // before a section header reaches Parse with state Unknown and is silently
-                        // not stored.
+                        // before a section header reaches Parse with state Unknown, gets no word
+                        // and is not stored.
                         state = ProcessingState.Unknown;
                         continue;
                     }
 
                     // When no [VERSION] has been read, _version is still zero and Parse throws on
                     // the first data line.
-                    Data.Add(new WordFrequencyItem(dataLine, _version, state));
+                    WordFrequencyItem item = new WordFrequencyItem(dataLine, _version, state);
+                    if (item.Word != null)
+                        Data.Add(item);
                 }
             }
 

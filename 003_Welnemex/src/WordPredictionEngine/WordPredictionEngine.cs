@@ -70,7 +70,7 @@ namespace Welnemex.WordPredictionEngine
 
                     foreach (string sound in foundPhoenticSubstitues.Keys)
                         foreach (string substitueSound in foundPhoenticSubstitues[sound].SubstitueSounds)
-                            testWordsList.Add(testWord.Replace(sound, substitueSound));
+                            testWordsList.Add(substitueSound + testWord.Substring(sound.Length));
                 }
             }
 
@@ -385,6 +385,8 @@ namespace Welnemex.WordPredictionEngine
             _predictionNode.UnloadWordList(string.Empty);
             _wordListSearchResults = null;
             _wordListSearchIterator = null;
+            _wordListRelatedWordsSearchResults = null;
+            _wordListRelatedWordsSearchIterator = null;
         }
 
         public void UnloadFromMemory()
