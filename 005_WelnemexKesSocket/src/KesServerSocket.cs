@@ -10,7 +10,7 @@ namespace Welnemex.KesSocket {
     public class KesServerSocket : KesSocket {
         // Thread signal.
 
-        public static ManualResetEvent sig = new ManualResetEvent ( false );
+        public ManualResetEvent sig = new ManualResetEvent ( false );
         public delegate void AcceptEventHandler ( object sender, AcceptEventArgs args );
 
         private int _port;
@@ -60,6 +60,10 @@ namespace Welnemex.KesSocket {
                     // Wait until a connection is made before continuing.
                     sig.WaitOne ( );
                 }
+            }
+            catch ( SocketException ) {
+                // Bind or Listen failed, for example because the port is in use: the caller is told.
+                throw;
             }
             catch ( Exception ) {
             }

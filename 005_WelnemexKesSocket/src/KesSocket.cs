@@ -112,16 +112,21 @@ namespace Welnemex.KesSocket {
                     if ( bytesRead > 0 ) {
                         state.AppendMessageFromBuffer ( bytesRead );
 
-                        // Check for end-of-file tag. If it is not there, read more data.  
-                        if ( state.EndOfMessageFound ) {
-                            // Fire the read event.
-                            OnRead ( state.MessageText );
-                            state.ClearMessage ( );
+                        // Fire the read event for each whole message; the start of a next one waits
+                        // for more data.
+                        string message;
+                        while ( ( message = state.TakeMessage ( ) ) != null ) {
+                            OnRead ( message );
                         }
 
                         if ( clientSocket.Connected ) {
                             clientSocket.BeginReceive ( state.buffer, 0, KesSocketState.BUFFERSIZE, 0, out state.SocketError, new AsyncCallback ( ReadCallback ), state );
                         }
+                    }
+                    else {
+                        // The host closed their socket.
+                        OnClose ( );
+                        Close ( );
                     }
                 }
 
@@ -130,13 +135,10 @@ namespace Welnemex.KesSocket {
                 }
 
                 catch ( SocketException e ) {
-                    // If the host closed their socket, fire the close event; a receive ended by this
-                    // side's close takes no action; otherwise rethrow.
-                    if ( e.ErrorCode == 10054 ) {
+                    // If the host closed their socket, or any other error ended the connection, fire
+                    // the close event; a receive ended by this side's close takes no action.
+                    if ( e.SocketErrorCode != SocketError.Interrupted && e.SocketErrorCode != SocketError.OperationAborted ) {
                         OnClose ( );
-                    }
-                    else if ( e.SocketErrorCode != SocketError.Interrupted && e.SocketErrorCode != SocketError.OperationAborted ) {
-                        throw;
                     }
                 }
             }

@@ -32,6 +32,19 @@ namespace Welnemex.KesSocket {
             get { return sb.ToString ( ); }
         }
 
+        /// <summary>
+        /// Removes the first whole message, up to and including its end delimiter, and returns it;
+        /// null while no whole message has arrived.
+        /// </summary>
+        public string TakeMessage ( ) {
+            string text = sb.ToString ( );
+            int end = text.IndexOf ( MSG_DELIM_END );
+            if ( end < 0 )
+                return null;
+            sb.Remove ( 0, end + 1 );
+            return text.Substring ( 0, end + 1 );
+        }
+
         public void ClearMessage ( ) {
             Trace.TraceInformation ( "KesSocketState - ClearMessage" );
             sb.Clear ( );

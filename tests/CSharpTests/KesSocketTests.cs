@@ -1,4 +1,5 @@
 using System.Collections.Concurrent;
+using System.Net.Sockets;
 using System.Text;
 using System.Threading;
 using Welnemex.KesSocket;
@@ -40,10 +41,12 @@ namespace CSharpTests
             const int port = 5392;
             var atServer = new StringBuilder();
             var atClient = new StringBuilder();
+            var closed = new ManualResetEventSlim();
             var server = new KesServerSocket(port);
             server.AcceptEvent += (sender, e) =>
             {
                 e.KSocket.ReadEvent += (s, r) => { lock (atServer) atServer.Append(r.Message); e.KSocket.SendData(r.Message); };
+                e.KSocket.CloseEvent += (s, a) => closed.Set();
                 e.KSocket.StartReceiving();
             };
             new Thread(server.StartListening) { IsBackground = true }.Start();
@@ -66,6 +69,7 @@ namespace CSharpTests
             // A receive ended by this side's close must not bring the program down (the close races
             // with the ending receive, so several clients try it).
             client.Close();
+            Assert.True(closed.Wait(5000), "the server saw no close");
             for (int i = 0; i < 10; i++)
             {
                 var next = new KesClientSocket { ServerIpAddress = "127.0.0.1", ServerPort = port };
@@ -78,6 +82,37 @@ namespace CSharpTests
             }
             Thread.Sleep(300);
             Assert.False(client.IsConnected);
+        }
+
+        [Fact]
+        public void MessagesAreCutAtTheirEndDelimiterHoweverTheyArriveAndAPortInUseIsReported()
+        {
+            const int port = 5393;
+            var atServer = new BlockingCollection<string>();
+            var server = new KesServerSocket(port);
+            server.AcceptEvent += (sender, e) =>
+            {
+                e.KSocket.ReadEvent += (s, r) => atServer.Add(r.Message);
+                e.KSocket.StartReceiving();
+            };
+            new Thread(server.StartListening) { IsBackground = true }.Start();
+            Thread.Sleep(300);
+            Assert.Throws<SocketException>(() => new KesServerSocket(port).StartListening());
+
+            using (var peer = new TcpClient("127.0.0.1", port))
+            {
+                var encoding = Encoding.GetEncoding(1252);
+                byte[] first = encoding.GetBytes("first" + KesSocketState.MSG_DELIM_END + "sec");
+                byte[] rest = encoding.GetBytes("ond" + KesSocketState.MSG_DELIM_END + "third" + KesSocketState.MSG_DELIM_END);
+                peer.GetStream().Write(first, 0, first.Length);
+                Thread.Sleep(300);
+                peer.GetStream().Write(rest, 0, rest.Length);
+                foreach (string expected in new[] { "first", "second", "third" })
+                {
+                    Assert.True(atServer.TryTake(out string message, 5000), "no " + expected);
+                    Assert.Equal(expected + KesSocketState.MSG_DELIM_END, message);
+                }
+            }
         }
 
         [Fact]
