@@ -107,7 +107,9 @@ Module modVarApp
         'Get the settings file path for K3000...
         k3000SettingsFilePath = GetParentProgramSettingsFileName(settingsFileBasePath)
 
+#If DEBUG Then
         Debugger.Launch()
+#End If
         'Load the settings for K3000 so that we're in the right state...
         LoadK3000Settings()
 
@@ -389,9 +391,9 @@ SaveK3000CalcSetting_Err:
         Dim lngRetVal As Integer
         Dim intMsgNum As Short
         lngRetVal = GetKeyState(KeyCode)
-        ' Only an exact 1 (toggled on, key not held) picks the "on" message. Any other value picks
-        ' the "off" message.
-        If lngRetVal = 1 Then
+        ' The low bit is the toggle: set picks the "on" message, whether or not the key is held
+        ' down (the high bit).
+        If (lngRetVal And 1) = 1 Then
             Select Case KeyCode
                 ' 144, 20 and 145 are the Windows virtual key codes for Num Lock, Caps Lock and
                 ' Scroll Lock. Any other code leaves intMsgNum at 0.

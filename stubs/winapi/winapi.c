@@ -1,7 +1,8 @@
 /* Stand-in for the few Windows DLL functions that the parts call through Declare and DllImport
  * (kernel32, advapi32, user32). Mono maps those DLL names to this library (winapi.dllmap).
  * WINAPI_WINDOWS_DIR and WINAPI_SYSTEM_DIR point the folder look-ups at folders on this machine;
- * WINAPI_LOCKED_KEYS (e.g. "NUM,CAPS") stands in for the keyboard's lock-key toggle state. */
+ * WINAPI_LOCKED_KEYS (e.g. "NUM,CAPS") stands in for the keyboard's lock-key toggle state and
+ * WINAPI_HELD_KEYS for the lock keys held down. */
 #define _GNU_SOURCE
 #include <dlfcn.h>
 #include <stdio.h>
@@ -58,9 +59,12 @@ short GetUserNameA(char *buf, short *size)
 
 int GetKeyState(int key)
 {
-    const char *locked = getenv("WINAPI_LOCKED_KEYS");
+    const char *locked = getenv("WINAPI_LOCKED_KEYS"), *held = getenv("WINAPI_HELD_KEYS");
     const char *name = key == 0x90 ? "NUM" : key == 0x14 ? "CAPS" : key == 0x91 ? "SCROLL" : NULL;
-    return locked != NULL && name != NULL && strcasestr(locked, name) != NULL ? 1 : 0;
+    int state = locked != NULL && name != NULL && strcasestr(locked, name) != NULL ? 1 : 0;
+    /* A key held down sets the high bit of the SHORT result, which comes back sign-extended. */
+    if (held != NULL && name != NULL && strcasestr(held, name) != NULL) state |= (short)0x8000;
+    return state;
 }
 
 /* WritePrivateProfileString: a NULL key deletes the section, a NULL value deletes the key,

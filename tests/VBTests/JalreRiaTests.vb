@@ -14,7 +14,7 @@ Public Class JalreRiaTests
             Dim calc As String = t.MakeFile(Path.Combine(settings, "Calculator.ost"), "[Calculator]" & vbLf & "CalcView=1" & vbLf)
             t.MakeFile(Path.Combine(settings, "K3000Settings.k3s"), "[Speech]" & vbLf & "ReadingLanguage=1033" & vbLf)
 
-            Dim output As String = t.Run("JalreRia.exe", "", "WINAPI_LOCKED_KEYS=NUM,SCROLL")
+            Dim output As String = t.Run("JalreRia.exe", "", "WINAPI_LOCKED_KEYS=NUM,SCROLL", "WINAPI_HELD_KEYS=NUM,CAPS")
 
             Assert.Contains("[voice] Num Lock on", output)
             Assert.Contains("[voice] Caps Lock off", output)
