@@ -93,6 +93,9 @@ namespace KePubReaderControl
         //
         private bool _browserIsReady;
 
+        // Completed when the main frame has loaded, as _browserIsReady is set.
+        private TaskCompletionSource<bool> _browserLoaded;
+
 
 
         //
@@ -102,6 +105,10 @@ namespace KePubReaderControl
         private bool _readingStoppedManually;
 
         private bool _readingLastTextOnPage;
+
+        // Set when speech ends on the last text of a page in continuous mode: the page turn that
+        // follows decides whether reading goes on, so that stop raises no ReadingStopped.
+        private bool _pageTurnPending;
 
         private int _nextWordIndex;
 
@@ -176,6 +183,7 @@ namespace KePubReaderControl
         private void InitializeBrowser()
         {
             _browserIsReady = false;
+            _browserLoaded = new TaskCompletionSource<bool>();
 
             var welnemexReaderBrowserUrl = @"http://localhost:8080/epubViewer.html";
             _browser = new ChromiumWebBrowser(welnemexReaderBrowserUrl)
@@ -208,6 +216,7 @@ namespace KePubReaderControl
                     // This is the only place that marks the browser ready, and it is cleared again
                     // on each InitializeBrowser.
                     _browserIsReady = true;
+                    _browserLoaded.TrySetResult(true);
                 }
             };
 
@@ -355,10 +364,10 @@ namespace KePubReaderControl
         private Task<JavascriptResponse> EvaluateJavascriptFunction(String f)
         {
             // Every script call depends on this flag, which is set only when the main frame
-            // finishes loading, so calls made before that throw.
+            // finishes loading, so calls made before that fail without reaching the page.
             if (!_browserIsReady)
             {
-                throw new InvalidOperationException("The CEF browser has not been initialized prior to requesting a function evaluation.");
+                return Task.FromResult(new JavascriptResponse { Success = false, Message = "The CEF browser has not been initialized prior to requesting a function evaluation." });
             }
 
             if (string.IsNullOrEmpty(f))
@@ -462,8 +471,8 @@ namespace KePubReaderControl
                     return;
                 }
 
-                // This flag decides, in SpeechStoppedEvent and StopReading, whether finishing this
-                // string turns the page.
+                // This flag decides, in SpeechStoppedEvent, whether finishing this string turns the
+                // page.
                 _readingLastTextOnPage = jsonObj.IsLastTextOnPage;
 
                 // These three settings go in before MarkedText is read, because MarkedText is
@@ -525,14 +534,10 @@ namespace KePubReaderControl
             }
 
             InitializeBrowser();
-            // Blocks here while pumping messages until FrameLoadEnd for the main frame sets the
-            // flag; every script call below throws until then. If the page never loads, this loop
-            // never ends.
-            while (!_browserIsReady)
-            {
-                Application.DoEvents();
-                Thread.Sleep(100);
-            }
+            // Waits, without blocking the UI, until FrameLoadEnd for the main frame sets the flag;
+            // every script call below fails until then. If the page never loads, the book is not
+            // loaded.
+            await _browserLoaded.Task;
 
             // Runs before _loadedFileName is replaced, so the copy from the previous book is the
             // one deleted.
@@ -597,14 +602,16 @@ namespace KePubReaderControl
         public async void StopReading()
         {
             _readingStoppedManually = true;
+            bool pageTurnPending = _pageTurnPending;
+            _pageTurnPending = false;
 
             StopTtsReadingInProgress();
 
             await EvaluateJavascriptFunction("pauseReading();");
 
-            // On the last text of a page the page turn is still pending, so ReadingStopped is
-            // raised only when the page cannot advance or on an ordinary stop.
-            if (!_readingLastTextOnPage)
+            // When speech ended on the last text of a page in continuous mode the page turn is
+            // still pending, so ReadingStopped is raised only when the page cannot advance.
+            if (!pageTurnPending)
             {
                 OnReadingStopped(EventArgs.Empty);
             }
@@ -793,11 +800,12 @@ namespace KePubReaderControl
             {
                 // if we are on the last text, and we get this event, then we need to
                 // clean up.
+                _pageTurnPending = _currentReadingMode == ReadingMode.CONTINUOUS;
                 StopReading();
                 if (_currentReadingMode == ReadingMode.CONTINUOUS)
                 {
-                    // The continuation runs on a thread-pool thread, not the UI thread. Read and
-                    // OnReadingStopped are called from there.
+                    // The continuation runs on the UI thread, where Read and OnReadingStopped
+                    // belong.
                     EvaluateJavascriptFunction("goNextPage();").ContinueWith((t) =>
                     {
                         if (t.Result.Success)
@@ -806,13 +814,12 @@ namespace KePubReaderControl
                         }
                         else
                         {
-                            // Clearing the flag lets later StopReading calls raise ReadingStopped
-                            // again, since that event is held back while the last text on a page
-                            // is being read.
+                            // The page did not turn, so a later speech end is not taken for the end
+                            // of a page.
                             _readingLastTextOnPage = false;
                             OnReadingStopped(EventArgs.Empty);
                         }
-                    });
+                    }, TaskScheduler.FromCurrentSynchronizationContext());
                 }
             }
             else

@@ -23,9 +23,7 @@ namespace KePubReaderControl
             {
                 char ch = inStr[idx];
 
-                // Line feed is left out of this test, so a forward scan stops on it and treats it
-                // as part of a word.
-                if (ch != ' ' && ch != ' ' && ch != 0x09 && ch != 0x0d && ch != 0x0c)
+                if (ch != ' ' && ch != ' ' && ch != 0x09 && ch != 0x0a && ch != 0x0d && ch != 0x0c)
                 {
                     break;  //  found non-whitespace char
                 }
@@ -43,7 +41,7 @@ namespace KePubReaderControl
                     {
                         char ch = inStr[idx];
 
-                        if (ch != ' ' && ch != ' ' && ch != 0x09 && ch != 0x0d && ch != 0x0c)
+                        if (ch != ' ' && ch != ' ' && ch != 0x09 && ch != 0x0a && ch != 0x0d && ch != 0x0c)
                         {
                             break;  //  found non-whitespace char
                         }

@@ -27,13 +27,17 @@ class Program
             ReadingRef = new TTSLib.RefereedVoice(),
             InsertMarks = new AxTTSLib.AxInsertMarks()
         };
-        reader.DiagnosticMessage += (s, e) => Console.WriteLine("diag: " + e.Message);
+        bool loaded = false;
+        reader.DiagnosticMessage += (s, e) => { Console.WriteLine("diag: " + e.Message); loaded |= e.Message.StartsWith("Loading book"); };
         reader.MagnifyReadWord += (s, e) => Console.WriteLine("magnify: " + e.ReadWord);
         form.Controls.Add(reader);
         form.Show();
 
         reader.PrepareForUse();
         reader.LoadBook(book);
+        // The book loads once the page has, while messages are pumped.
+        while (!loaded)
+            Application.DoEvents();
         var page = Descendants(reader).OfType<ChromiumWebBrowser>().First();
         page.PostMessage("{\"MsgType\":\"LoadingComplete\"}");
         page.PostMessage("{\"MsgType\":\"StringToRead\",\"Message\":\"{\\\"IsLastTextOnPage\\\":false,\\\"StringToSendToTTS\\\":\\\"Once upon a time.\\\"}\"}");

@@ -21,18 +21,26 @@ namespace CSharpTests
             public readonly TextWriter Writer;
             public readonly System.Collections.Generic.List<string> Diagnostics = new System.Collections.Generic.List<string>();
             public readonly ChromiumWebBrowser Page;
+            public int ReadingStopped;
+            public bool OffUiThread;
             readonly TextWriter _console = Console.Out;
 
-            public Reader(ReadingMode mode = ReadingMode.CONTINUOUS)
+            public Reader(ReadingMode mode = ReadingMode.CONTINUOUS, bool loadBook = true)
             {
                 Console.SetOut(Writer = TextWriter.Synchronized(Output));
                 Control = new ReaderControl(Folder.Path, ReadingUnit.SENTENCE, mode) { DiagnosticMessagesEnabled = true, ReadingRef = new TTSLib.RefereedVoice(), InsertMarks = new AxTTSLib.AxInsertMarks() };
-                Control.DiagnosticMessage += (s, e) => Diagnostics.Add(e.Message);
+                Control.DiagnosticMessage += (s, e) => { Diagnostics.Add(e.Message); OffUiThread |= Form.InvokeRequired; };
+                Control.ReadingStopped += (s, e) => ReadingStopped++;
                 Form.Controls.Add(Control);
                 Form.Show();
                 Control.PrepareForUse();
+                if (!loadBook)
+                    return;
                 Control.LoadBook(Folder.File("book.epub", "pages"));
                 Page = Find(Control);
+                // The book loads once the page has, while messages are pumped.
+                for (int i = 0; i < 500 && !Diagnostics.Any(d => d.StartsWith("Loading book")); i++)
+                    Application.DoEvents();
             }
 
             static ChromiumWebBrowser Find(Control control) =>
@@ -139,19 +147,20 @@ namespace CSharpTests
             }
         }
 
+        static string StringToRead(bool last) => "{\"MsgType\":\"StringToRead\",\"Message\":\"{\\\"IsLastTextOnPage\\\":" + (last ? "true" : "false") + ",\\\"StringToSendToTTS\\\":\\\"Once upon a time.\\\"}\"}";
+
         [Fact]
         public void WhenSpeechEndsReadingGoesOnOnThePageOrTurnsIt()
         {
             using (var r = new Reader())
             {
-                string StringToRead(bool last) => "{\"MsgType\":\"StringToRead\",\"Message\":\"{\\\"IsLastTextOnPage\\\":" + (last ? "true" : "false") + ",\\\"StringToSendToTTS\\\":\\\"Once upon a time.\\\"}\"}";
                 r.Page.PostMessage(StringToRead(false));
                 r.Taken();
                 r.Control.SpeechStoppedEvent();
                 Assert.Contains("[page] continueReadingTextOnSamepage();", r.Taken());
 
                 // The last text on a page: reading pauses, the page turns, and reading starts over
-                // there (after the page has answered, on another thread).
+                // there (after the page has answered, on the UI thread) with no stop reported.
                 r.Page.PostMessage(StringToRead(true));
                 r.Taken();
                 r.Control.SpeechStoppedEvent();
@@ -160,6 +169,38 @@ namespace CSharpTests
                     sent += r.Taken();
                 int paused = sent.IndexOf("[page] pauseReading();"), turned = sent.IndexOf("[page] goNextPage();");
                 Assert.True(paused >= 0 && paused < turned && turned < sent.IndexOf("[page] calculateAndStartReading();"), sent);
+                Assert.Equal(0, r.ReadingStopped);
+                Assert.False(r.OffUiThread);
+            }
+        }
+
+        [Theory]
+        [InlineData(ReadingMode.SELF_PACED, false)]
+        [InlineData(ReadingMode.CONTINUOUS, true)]
+        public void ReadingEndedOnTheLastTextOfAPageIsReported(ReadingMode mode, bool byTheUser)
+        {
+            using (var r = new Reader(mode))
+            {
+                r.Page.PostMessage(StringToRead(true));
+                if (byTheUser)
+                    r.Control.StopReading();
+                else
+                    r.Control.SpeechStoppedEvent();
+                r.Taken();
+                Assert.Equal(1, r.ReadingStopped);
+            }
+        }
+
+        [Fact]
+        public void ControlsUsedBeforeABookHasLoadedReachNoPage()
+        {
+            using (var r = new Reader(loadBook: false))
+            {
+                r.Control.StopReading();
+                r.Control.NextPage();
+                r.Control.SetFontSize(150);
+                Assert.DoesNotContain("[page]", r.Taken());
+                Assert.Equal(3, r.ReadingStopped);
             }
         }
 
@@ -197,6 +238,7 @@ namespace CSharpTests
         [InlineData("one two", 3, 4)]
         [InlineData("one two   ", 9, 4)]
         [InlineData("   ", 1, -1)]
+        [InlineData("one\n\ntwo", 3, 5)]
         public void WordStartFindsTheWordAtOrAfterAnIndex(string text, int index, int expected)
         {
             Assert.Equal(expected, Utilities.GetWordStart(text, index));
