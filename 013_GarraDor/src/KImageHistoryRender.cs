@@ -21,7 +21,8 @@ namespace GarraDor
             set
             {
                 backgroundColor = value;
-                // A new brush is created on each set; earlier brushes are not disposed here.
+                // A new brush is created on each set; the earlier one is disposed.
+                backgroundBrush?.Dispose();
                 backgroundBrush = new SolidBrush(backgroundColor);
             }
         }

@@ -61,7 +61,9 @@ namespace GarraDor
             {
                 if (defaultValue != null && defaultValue.Length > 0)
                 {
-                    SetProfileItem(sectionName, keyName, defaultValue);
+                    // A file that exists but could not be read keeps its settings.
+                    if (_fileLoaded || !File.Exists(_iniFileName))
+                        SetProfileItem(sectionName, keyName, defaultValue);
                     RetVal = defaultValue;
                 }
             }
@@ -144,8 +146,8 @@ namespace GarraDor
 				{
 					_sectionNames.Add( sectionName );
 					sectionIndex = _sectionNames.Count - 1;
-                    // Keys compare case-insensitively in the current culture, while section lookup
-                    // in GetSectionIndex is case-sensitive.
+                    // Keys compare case-insensitively in the current culture, as section lookup in
+                    // GetSectionIndex does.
                     _itemNames.Add(new Dictionary<string, string>(20, StringComparer.CurrentCultureIgnoreCase));
                     _itemNames[sectionIndex].Add(keyName, value);
                 }
@@ -196,6 +198,7 @@ namespace GarraDor
 		private bool LoadIniFile()
 		{
 			int sectionIndex = -1;
+			TextReader iniReader = null;
 
 			if ( _iniFileName.Length == 0 )
 				return false;
@@ -203,8 +206,8 @@ namespace GarraDor
 			try
 			{
 				// Encoding.Default means the system ANSI code page. On an exception the reader is
-				// not closed, and _fileLoaded stays false.
-				TextReader iniReader = new StreamReader( _iniFileName, System.Text.Encoding.Default );
+				// closed, the cache emptied, and _fileLoaded stays false.
+				iniReader = new StreamReader( _iniFileName, System.Text.Encoding.Default );
 
 				while ( iniReader.Peek() >= 0 )
 				{
@@ -251,10 +254,10 @@ namespace GarraDor
 									{
 										String item = line.Remove( separatorPos );
 										String nameValue = line.Remove( 0, separatorPos+1 );
-                                        // Add throws on a duplicate key in a section, and the
-                                        // exception aborts the whole load. Key and value are not
-                                        // trimmed.
-                                        _itemNames[sectionIndex].Add(item, nameValue);
+                                        // The first of a key repeated in a section is kept, as the
+                                        // profile API reads it. Key and value are not trimmed.
+                                        if (!_itemNames[sectionIndex].ContainsKey(item))
+                                            _itemNames[sectionIndex].Add(item, nameValue);
                                     }
 
                                 }
@@ -268,6 +271,9 @@ namespace GarraDor
 			}
 			catch( Exception )
 			{
+				iniReader?.Close();
+				_sectionNames.Clear();
+				_itemNames.Clear();
 				return false;
 			}
 
@@ -278,7 +284,7 @@ namespace GarraDor
 		{
 			for ( int i = 0; i < _sectionNames.Count; i++ )
 			{
-				if ( _sectionNames[ i ] == sectionName )
+				if ( string.Equals( _sectionNames[ i ], sectionName, StringComparison.CurrentCultureIgnoreCase ) )
 				{
 					return i;
 				}

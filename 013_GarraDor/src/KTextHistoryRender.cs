@@ -234,6 +234,7 @@ namespace GarraDor
 											yOffset, outputWidth, lineHeight);
 										renderFont = new Font(FontName, overwidthFontHeight, FontStyle.Regular);
 										g.DrawString(line, renderFont, foreBrush, rect);
+										renderFont.Dispose();
 									}
 									yOffset += lineHeight;
 								}

@@ -32,6 +32,19 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void IniFileWithARepeatedKeyKeepsItsSettings()
+        {
+            using (var folder = new TestFolder())
+            {
+                string path = folder.File("a.ini", "[Speech]\nRate=3\nRate=4\n[Other]\nX=1\n");
+                var ini = new KIniFileIO { IniFileName = path };
+                Assert.Equal("1", ini.GetProfileItemWithDefault("Other", "X", "9"));
+                Assert.Equal("3", ini.GetProfileItem("Speech", "Rate"));
+                Assert.Contains("X=1", File.ReadAllText(path));
+            }
+        }
+
+        [Fact]
         public void IniFileWithoutANameRefusesWrites()
         {
             var ini = new KIniFileIO();
