@@ -4,6 +4,7 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
 using System.Threading;
+using System.Threading.Tasks;
 using System.Windows.Forms;
 
 namespace WordPredictionSuggestionControl
@@ -375,6 +376,8 @@ namespace WordPredictionSuggestionControl
 
 			// Measures on a 1x1 bitmap only to get a Graphics object for the list font.
 			var width = (int)g.MeasureString(longestWord, _suggestionsListBox.Font).Width;
+			g.Dispose();
+			bitmap.Dispose();
 			// Adds 30% slack plus a 150 minimum. A measured width of 200 becomes 260; a width of
 			// 100 becomes 130 and is then raised to 150.
 			width += (int)(width * 0.3);
@@ -402,16 +405,17 @@ namespace WordPredictionSuggestionControl
 			var rect = args.Bounds;
 			var brush = new SolidBrush(_suggestionsListBox.BackColor);
 			if ((args.State & DrawItemState.Selected) == DrawItemState.Selected)
-				brush = new SolidBrush(Color.LightCyan);
+				brush.Color = Color.LightCyan;
 			else if (_wordColors.ContainsKey(_suggestedWords[args.Index]))
-				brush = new SolidBrush(_wordColors[_suggestedWords[args.Index]]);
+				brush.Color = _wordColors[_suggestedWords[args.Index]];
 
 			// The word currently being read aloud is highlighted green, taking precedence over the
 			// selection and word colours.
 			if (!string.IsNullOrEmpty(_suggestionWordBeingSpoken) && _suggestedWords[args.Index].Equals(_suggestionWordBeingSpoken))
-				brush = new SolidBrush(Color.LightSeaGreen);
+				brush.Color = Color.LightSeaGreen;
 
 			args.Graphics.FillRectangle(brush, rect);
+			brush.Dispose();
 			
 			var fontBrush = _inPositionSettingMode ? Brushes.LightGray : Brushes.Black;
 			var word = _suggestionsListBox.Items[args.Index].ToString();
@@ -656,7 +660,7 @@ namespace WordPredictionSuggestionControl
 				HandleSuggestedWordSelection();
 				e.Handled = true;
 			}
-			else if (e.KeyCode == Keys.Apps || e.KeyCode == (Keys.F10 | Keys.Shift))
+			else if (e.KeyCode == Keys.Apps || e.KeyData == (Keys.F10 | Keys.Shift))
 			{
 				// Opens the menu just to the right of the form.
 				HandleContextMenuRequest(new Point(Width + 5, 0));
@@ -917,7 +921,7 @@ namespace WordPredictionSuggestionControl
 				SpeakMe?.Invoke(POSITION_HELP_TEXT);
 		}
 
-		private void _readVisibleWordsToolStripMenuItem_Click(object sender, EventArgs e)
+		private async void _readVisibleWordsToolStripMenuItem_Click(object sender, EventArgs e)
 		{
 			_stopReadAllVisible = false;
 			_suggestionWordBeingSpoken = string.Empty;
@@ -946,7 +950,8 @@ namespace WordPredictionSuggestionControl
 				_suggestionsListBox.Refresh();
 
 				// Each word waits at most 100 * 25 ms = 2.5 s for the speaker to clear
-				// WaitOnNextSpeakWordRequest, then moves on anyway.
+				// WaitOnNextSpeakWordRequest, then moves on anyway; the UI keeps running meanwhile,
+				// so a key can stop the read-out.
 				var checkCount = 100;
 				if (SpeakMe != null)
 				{
@@ -955,7 +960,7 @@ namespace WordPredictionSuggestionControl
 
 					while (WaitOnNextSpeakWordRequest && checkCount > 0)
 					{
-						Thread.Sleep(25);
+						await Task.Delay(25);
 						checkCount--;
 					}
 				}

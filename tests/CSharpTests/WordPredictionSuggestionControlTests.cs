@@ -68,6 +68,27 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void EscapeStopsReadingTheVisibleWords()
+        {
+            using (var popup = Popup("one", "two", "three"))
+            {
+                var spoken = new System.Collections.Generic.List<string>();
+                var list = List(popup);
+                // The speaker never answers; Escape is pressed while the first word is spoken.
+                popup.SpeakMe = word =>
+                {
+                    spoken.Add(word);
+                    popup.BeginInvoke(new Action(() => Raise(list, "OnKeyDown", new KeyEventArgs(Keys.Escape))));
+                };
+                popup.PositionSuggestionForm(0, 0, true);
+                typeof(WordPredictionSuggestions).GetMethod("_readVisibleWordsToolStripMenuItem_Click", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(popup, new object[] { null, EventArgs.Empty });
+                for (DateTime end = DateTime.Now.AddSeconds(3); DateTime.Now < end; System.Threading.Thread.Sleep(10))
+                    Application.DoEvents();
+                Assert.Equal(new[] { "one" }, spoken);
+            }
+        }
+
+        [Fact]
         public void DoubleClickSelectsTheWordUnderTheMouse()
         {
             using (var popup = Popup("one", "two"))
