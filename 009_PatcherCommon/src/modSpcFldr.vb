@@ -18,7 +18,10 @@ Public Module modSpcFldr
     Public Function QueryValue(ByVal sKeyName As String, ByVal sValueName As String, ByRef result As UInteger) As Boolean
         Try
             Dim fullKeyName As String = HKEY_CURRENT_USER & "\" & sKeyName
-            result = CUInt(Registry.GetValue(fullKeyName, sValueName, Nothing))
+            ' A missing key or value is not read as 0.
+            Dim value As Object = Registry.GetValue(fullKeyName, sValueName, Nothing)
+            If value Is Nothing Then Return False
+            result = CUInt(value)
             Return True
         Catch e As Exception
             Return False
@@ -48,7 +51,10 @@ Public Module modSpcFldr
     Public Function QueryValueHKLM(ByVal sKeyName As String, ByVal sValueName As String, ByRef result As UInteger) As Boolean
         Try
             Dim fullKeyName As String = HKEY_LOCAL_MACHINE & "\" & sKeyName
-            result = CUInt(Registry.GetValue(fullKeyName, sValueName, Nothing))
+            ' A missing key or value is not read as 0.
+            Dim value As Object = Registry.GetValue(fullKeyName, sValueName, Nothing)
+            If value Is Nothing Then Return False
+            result = CUInt(value)
             Return True
         Catch e As Exception
             Return False
