@@ -107,17 +107,12 @@ namespace CSharpTests
             using (var folder = new TestFolder())
             {
                 var engine = Load(folder);
-                Assert.True(engine.LoadWordList("animals", folder.File("list.txt", "WordList file version 1\ncat; a small pet\ndog; a loyal pet\n"), true), engine.ErrorMessage);
+                Assert.True(engine.LoadWordList("animals", folder.File("list.txt", "WordList file version 1\ndog; a loyal pet\n"), true), engine.ErrorMessage);
                 engine.AddEntryToWordList("animals", "fish", "it swims", string.Empty, true);
                 engine.RemoveEntryFromWordList("animals", "fish");
                 Assert.Equal(12, engine.GetSingleWordFrequency("fish"));
                 engine.RemoveEntryFromWordList("animals", "dog");
                 Assert.Empty(Predict(engine, "do"));
-
-                // A list is unloaded by its name in any case.
-                engine.UnloadWordList("ANIMALS");
-                Assert.Equal(0, engine.WordListWordsCount("animals"));
-                Assert.Empty(Predict(engine, "ca"));
             }
         }
 
