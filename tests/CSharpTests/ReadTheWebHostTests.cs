@@ -108,11 +108,11 @@ namespace CSharpTests
                 File.Copy(file, Path.Combine(folder, Path.GetFileName(file)));
         }
 
-        static long LogLength(string log) => File.Exists(log) ? new FileInfo(log).Length : 0;
+        static long LogLength() => File.Exists(Log) ? new FileInfo(Log).Length : 0;
 
-        static string LogSince(string log, long start)
+        static string LogSince(long start)
         {
-            using (var reader = new StreamReader(new FileStream(log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+            using (var reader = new StreamReader(new FileStream(Log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
             {
                 reader.BaseStream.Seek(start, SeekOrigin.Begin);
                 return reader.ReadToEnd();
@@ -124,7 +124,7 @@ namespace CSharpTests
         [Fact]
         public void AnswersTheExtensionAndTalksToTheMainApp()
         {
-            long logStart = LogLength(Log);
+            long logStart = LogLength();
             RunHost(host =>
             {
                 Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetApiInfo\",\"messageId\":\"1\"}")["data"]["RtwApiVersion"]);
@@ -160,7 +160,7 @@ namespace CSharpTests
                 Assert.True((bool)Exchange(host, "{\"action\":\"Cancel\",\"messageId\":\"6\"}")["data"]["wasCanceled"]);
                 Assert.Equal((int)RtwErrorCode.INVALID_MESSAGE, (int)Exchange(host, "{\"action\":\"GetApiInfo\"}")["error"]["code"]);
             });
-            Assert.Contains("Starting K3000 from K3000SimulatorForRtw.exe", LogSince(Log, logStart));
+            Assert.Contains("Starting K3000 from K3000SimulatorForRtw.exe", LogSince(logStart));
         }
 
         [Fact]
@@ -171,14 +171,14 @@ namespace CSharpTests
                 CopyHost(folder.Path);
                 string config = Path.Combine(folder.Path, "K3LocalReadTheWebHost.exe.config");
                 File.WriteAllText(config, File.ReadAllText(config).Replace("<value>Info</value>", "<value>Debug</value>"));
-                long logStart = LogLength(Log);
+                long logStart = LogLength();
                 RunHost(host =>
                 {
                     JObject login = Exchange(host, "{\"action\":\"Authenticate\",\"messageId\":\"1\",\"data\":{\"username\":\"ann\",\"password\":\"secret-word\"}}");
                     Assert.Equal((int)RtwErrorCode.NO_K3_AVAILABLE, (int)login["error"]["code"]);
                     Assert.Equal(2, (int)Exchange(host, "{\"action\":\"GetApiInfo\",\"messageId\":\"2\"}")["data"]["RtwApiVersion"]);
                 }, folder.Path, installed: false);
-                string logged = LogSince(Log, logStart);
+                string logged = LogSince(logStart);
                 Assert.Contains("\"username\":\"ann\"", logged);
                 Assert.DoesNotContain("secret-word", logged);
             }
