@@ -123,17 +123,17 @@ namespace BralaVio
         {
             // Fraction of the range covered by the thumb, from 0 at the minimum to 1 at the
             // maximum. When Maximum equals Minimum the divisor is zero and the result is NaN.
-            double pos = (double)(_trackBar.Value - _trackBar.Minimum) / (double)(_trackBar.Maximum - _trackBar.Minimum);
-            double sliderXOffset = (double)pos * (double)_trackBar.Width;
+            double pos = (double)(_trackBar.Value - _trackBar.Minimum) / (_trackBar.Maximum - _trackBar.Minimum);
+            double sliderXOffset = pos * _trackBar.Width;
             // Shifts the label back toward the centre by up to 14 pixels at either end. With 28 as
             // the factor, pos 0 moves it 14 px right, pos 1 moves it 14 px left and pos 0.5 leaves
             // it alone.
-            double xadj = (pos - 0.5) * (double)(28);
+            double xadj = (pos - 0.5) * 28;
             int newLocX = _trackBar.Left + (int)sliderXOffset - ((int)xadj) -
                 (_dynamicValueLabel.Width / 2);
 
             _dynamicValueLabel.Left = newLocX;
-            _dynamicValueLabel.Text = _trackBar.Value.ToString(); ;
+            _dynamicValueLabel.Text = _trackBar.Value.ToString();
 
             // Restarting the timer on every scroll keeps the value visible until the user has been
             // idle for the whole delay.
@@ -169,7 +169,7 @@ namespace BralaVio
 
         private void KSliderControl_VisibleChanged(object sender, EventArgs e)
         {
-            if (Visible == true)
+            if (Visible)
             {
                 Initialize();
             }
