@@ -181,12 +181,12 @@ Partial Friend Class frmPatcher
 		End If
 		' At least two hyphens are needed; otherwise the result is empty. The middle part is
 		' dropped, so "AB12-XYZ-789" gives "SN AB12789", and any later hyphens stay in the tail.
-		Dim FirstDelimter As Integer = serialNumber.IndexOf("-")
-		Dim SecondDelimiter As Integer = serialNumber.IndexOf("-", FirstDelimter + 1)
-		If FirstDelimter = -1 OrElse SecondDelimiter = -1 Then
+		Dim FirstDelimiter As Integer = serialNumber.IndexOf("-")
+		Dim SecondDelimiter As Integer = serialNumber.IndexOf("-", FirstDelimiter + 1)
+		If FirstDelimiter = -1 OrElse SecondDelimiter = -1 Then
 			Return String.Empty
 		Else
-			Return String.Format("SN {0}{1}", serialNumber.Substring(0, FirstDelimter), serialNumber.Substring(SecondDelimiter + 1))
+			Return String.Format("SN {0}{1}", serialNumber.Substring(0, FirstDelimiter), serialNumber.Substring(SecondDelimiter + 1))
 		End If
 	End Function
 
@@ -209,11 +209,10 @@ Partial Friend Class frmPatcher
 		Dim strConvDir As String
 		Dim strAsmsDir As String
 		Dim strFontDir As String
-		Dim strHoliDir As String
+		Dim strDocDir As String
 		Dim strK3DataDir As String
 		Dim strPrintDir As String
-		Dim strTempStr As String
-		Dim strBMA As String
+		Dim strGoogleDriveDir As String
 		Dim strTemplatesBrainstorm As String
 		Dim strTemplatesBrainstormTeacher As String
 		Dim strTemplatesDraft As String
@@ -245,20 +244,20 @@ Partial Friend Class frmPatcher
 		'Get path information for the application.
 		PatcherPath = System.AppDomain.CurrentDomain.BaseDirectory
 
-		Dim intFlags As Integer
+		Dim intPathLength As Integer
 
-		Dim strStart As String
-		strStart = Space(256)
+		Dim strPathBuffer As String
+		strPathBuffer = Space(256)
 		' The API returns the number of characters written, excluding the terminator, so Left
 		' trims the 256-space buffer to the real path.
-		intFlags = GetSystemDirectory(strStart, Len(strStart))
-		WinSysDir = Microsoft.VisualBasic.Left(strStart, intFlags)
-		intFlags = GetWindowsDirectory(strStart, Len(strStart))
-		WinDir = Microsoft.VisualBasic.Left(strStart, intFlags)
+		intPathLength = GetSystemDirectory(strPathBuffer, Len(strPathBuffer))
+		WinSysDir = Microsoft.VisualBasic.Left(strPathBuffer, intPathLength)
+		intPathLength = GetWindowsDirectory(strPathBuffer, Len(strPathBuffer))
+		WinDir = Microsoft.VisualBasic.Left(strPathBuffer, intPathLength)
 		'These ended up same as before, I just found another function to
 		'call to make sure I was getting the right path.
 		strFontDir = System.IO.Path.Combine(WinDir, "Fonts")
-		strHoliDir = GetDocDir()
+		strDocDir = GetDocDir()
 		strProgDir = GetProgDir("K3000")
 		strCommonDir = GetCommonDir(strProgDir)
 		' Diags is a sibling of the program folder. For example "C:\Program Files\X\K3000" gives
@@ -270,7 +269,7 @@ Partial Friend Class frmPatcher
 
 		strConvDir = System.IO.Path.Combine(strCommonDir, "Converters")
 		strAsmsDir = System.IO.Path.Combine(strK3ProgramsDir, "Asms")
-		strBMA = System.IO.Path.Combine(strK3ProgramsDir, "GoogleDrive")
+		strGoogleDriveDir = System.IO.Path.Combine(strK3ProgramsDir, "GoogleDrive")
 
 		strTemplatesBrainstorm = System.IO.Path.Combine(GetWritingTemplatesDir, "Brainstorm Templates")
 		strTemplatesBrainstormTeacher = System.IO.Path.Combine(strTemplatesBrainstorm, "Brainstorm Templates for Teachers")
@@ -292,20 +291,17 @@ Partial Friend Class frmPatcher
 		strLogFile1 = System.IO.Path.Combine(strK3ProgramsDir, "DALNELIO Patch Log.txt")
 		SelectLogFileName(strLogFile1)
 
-		strTempStr = String.Format("Patcher.exe is located in {0}.", PatcherPath)
-		LogAction(strTempStr)
+		LogAction(String.Format("Patcher.exe is located in {0}.", PatcherPath))
 
 		Dim strCurDir As String = FileIO.FileSystem.CurrentDirectory
-		strTempStr = String.Format("Current Directory is {0}.", strCurDir)
-		LogAction(strTempStr)
+		LogAction(String.Format("Current Directory is {0}.", strCurDir))
 
 		' Relative source names such as "English\K3000Msg.txt" and "ReadTheWeb" resolve against
 		' the current directory, so it must point at the patcher's own folder before any copy
 		' runs.
 		If Not PatcherPath.Equals(strCurDir, StringComparison.CurrentCultureIgnoreCase) Then
 			FileIO.FileSystem.CurrentDirectory = PatcherPath
-			strTempStr = String.Format("Changed Current Directory to {0}.", PatcherPath)
-			LogAction(strTempStr)
+			LogAction(String.Format("Changed Current Directory to {0}.", PatcherPath))
 		End If
 
 		'******************************************************************
@@ -338,8 +334,7 @@ Partial Friend Class frmPatcher
 				If SilentUpdate = False Then
 					MsgBox(errMessage)
 				Else
-					strTempStr = String.Format("Silent Install: {0}", errMessage)
-					LogAction(strTempStr)
+					LogAction(String.Format("Silent Install: {0}", errMessage))
 				End If
 				' End terminates the process at once. The update logger has not been created yet,
 				' so a rejected install leaves no record in it.
@@ -364,8 +359,7 @@ Partial Friend Class frmPatcher
 		' not wait, so the fixed one-second sleep is the only delay.
 		StopDALNELIOTaskBar(strK3ProgramsDir)
 
-		strTempStr = String.Format("Installing {0}{1}, build {2} - which brings {3} Welnemex 3000 to version {1}.", SfxFilenamePrefix, patchInfoSuffix, "1652", PatchType)
-		LogAction(strTempStr)
+		LogAction(String.Format("Installing {0}{1}, build {2} - which brings {3} Welnemex 3000 to version {1}.", SfxFilenamePrefix, patchInfoSuffix, "1652", PatchType))
 
 		Dim patchUpdateLogger As ClientUpdateLogger
 		patchUpdateLogger = New ClientUpdateLogger(System.IO.Path.Combine(strK3ProgramsDir, "DALNELIOPatchUpdate.dat"), System.IO.Path.Combine(strK3ProgramsDir, "DALNELIO Patch Update Log.txt"))
@@ -392,8 +386,7 @@ Partial Friend Class frmPatcher
 				MyMakeDir(strK3DataDir)
 				MyCopyAllFilesInFolderNoRecurse("NewUIToolbars", strK3DataDir)
 
-				strTempStr = "Patching Bibliography Format Files"
-				LogAction(strTempStr)
+				LogAction("Patching Bibliography Format Files")
 				Dim BibliographyFormatsDir As String = System.IO.Path.Combine(strK3DataDir, "BibliographyFormats")
 				MyMakeDir(BibliographyFormatsDir)
 				MyCopyAllFilesInFolderNoRecurse("BibliographyFormats", BibliographyFormatsDir)
@@ -402,8 +395,7 @@ Partial Friend Class frmPatcher
 
 
 		'Patch Online ReadTheWeb
-		strTempStr = "Patching Local Read The Web"
-		LogAction(strTempStr)
+		LogAction("Patching Local Read The Web")
 		MyMakeDir(strLocalReadTheWebDir)
 
 		MyCopyAllFilesInFolderNoRecurse("ReadTheWeb", strLocalReadTheWebDir)
@@ -412,15 +404,13 @@ Partial Friend Class frmPatcher
 		Dim readTheWebFirefoxJSONFile As String = System.IO.Path.Combine(strLocalReadTheWebDir, FIREFOX_READ_THE_WEB_JSON_FILE)
 		Dim readTheWebHostExe As String = System.IO.Path.Combine(strLocalReadTheWebDir, "K3LocalReadTheWebHost.exe")
 
-		strTempStr = "Removing old Read The Web settings."
-		LogAction(strTempStr)
+		LogAction("Removing old Read The Web settings.")
 		' Each host call waits up to 10 seconds and then patching carries on whether or not it
 		' exited. Removal runs before setting so old registrations are replaced. Both calls must
 		' follow the copy above so the new host exe runs.
 		Shell(String.Format("""{0}"" -removeRegistry", readTheWebHostExe), vbHide, True, 10000)
 
-		strTempStr = "Configuring Read The Web"
-		LogAction(strTempStr)
+		LogAction("Configuring Read The Web")
 		Shell(String.Format("""{0}"" -setRegistry", readTheWebHostExe), vbHide, True, 10000)
 
 		'********************************************************************
@@ -643,8 +633,7 @@ Partial Friend Class frmPatcher
 
 				MyCopyFile(mainExe, strProgDir, True)
 
-				strTempStr = String.Format("{0}.sig.lic", mainExe)
-				MyCopyFile(strTempStr, strProgDir, True)
+				MyCopyFile(String.Format("{0}.sig.lic", mainExe), strProgDir, True)
 				MyCopyFile("Welnemex 3000.exe.config", strProgDir, True)
 				MyCopyFile("Welnemex 3000.XmlSerializers.dll", strProgDir, True)
 				MyCopyFile("AxInterop.ACCESSIBLEIMAGELib.dll", strPrintDir, True)
@@ -752,39 +741,37 @@ Partial Friend Class frmPatcher
 
 			patchUpdateLogger.SetUpdateComplete(updatePrimaryKey, modUpgrade.FormatProductVersion(requiredMajorVersion.ToString(), requiredMinorVersion.ToString(), boolIsDemo))
 
-			If True Then
-				Dim sfxPatchFile As String
-				Dim completedPatchFile As String
-				Dim sfxFolder As String
+			Dim sfxPatchFile As String
+			Dim completedPatchFile As String
+			Dim sfxFolder As String
 
-				sfxFolder = System.IO.Path.Combine(strPatchesDir, "Completed Patches")
-				If System.IO.Directory.Exists(sfxFolder) = False Then
-					'MkDir will throw an exception on directories with extented characters. Eat the exception if directory exist.
-					On Error Resume Next
-					MyMakeDir(sfxFolder)
-					' On Error GoTo 0 also disables ErrDoPatch. From here an error is no longer
-					' handled by this Sub.
-					On Error GoTo 0
+			sfxFolder = System.IO.Path.Combine(strPatchesDir, "Completed Patches")
+			If System.IO.Directory.Exists(sfxFolder) = False Then
+				'MkDir will throw an exception on directories with extented characters. Eat the exception if directory exist.
+				On Error Resume Next
+				MyMakeDir(sfxFolder)
+				' On Error GoTo 0 also disables ErrDoPatch. From here an error is no longer
+				' handled by this Sub.
+				On Error GoTo 0
+			End If
+
+			sfxPatchFile = System.IO.Path.Combine(strPatchesDir, sfxFilename)
+			completedPatchFile = System.IO.Path.Combine(sfxFolder, sfxFilename)
+
+			' The package is archived into Completed Patches, replacing any earlier copy
+			' there. The read-only bit is cleared first so the delete can succeed.
+			If System.IO.File.Exists(sfxPatchFile) = True Then
+				If System.IO.File.Exists(completedPatchFile) = True Then
+					ClearRO(completedPatchFile)
+					SafeKill(completedPatchFile)
 				End If
 
-				sfxPatchFile = System.IO.Path.Combine(strPatchesDir, sfxFilename)
-				completedPatchFile = System.IO.Path.Combine(sfxFolder, sfxFilename)
-
-				' The package is archived into Completed Patches, replacing any earlier copy
-				' there. The read-only bit is cleared first so the delete can succeed.
-				If System.IO.File.Exists(sfxPatchFile) = True Then
-					If System.IO.File.Exists(completedPatchFile) = True Then
-						ClearRO(completedPatchFile)
-						SafeKill(completedPatchFile)
-					End If
-
-					' Resume Next stays in effect for the rest of the Sub, so later errors here
-					' are skipped rather than handled.
-					On Error Resume Next
-					FileCopy(sfxPatchFile, completedPatchFile)
-					If Err.Number <> 0 Then
-						LogInFile(1, String.Format("FileCopy failed for {0} to {1} with error {2}", sfxPatchFile, completedPatchFile, Err.Description))
-					End If
+				' Resume Next stays in effect for the rest of the Sub, so later errors here
+				' are skipped rather than handled.
+				On Error Resume Next
+				FileCopy(sfxPatchFile, completedPatchFile)
+				If Err.Number <> 0 Then
+					LogInFile(1, String.Format("FileCopy failed for {0} to {1} with error {2}", sfxPatchFile, completedPatchFile, Err.Description))
 				End If
 			End If
 
@@ -821,34 +808,26 @@ ErrDoPatch:     'Here the error message if an error occurs
 	Private Sub PatchCompleteKePubReaderControl(ByVal progKePubReaderDir As String, dataKePubReaderDir As String)
 		Const PATCH_FOLDER_NAME As String = "KePubReaderPatch"
 
-		Dim tempString As String
-
-		tempString = "Preparing to patch Welnemex ePubReader control"
-		LogAction(tempString)
+		LogAction("Preparing to patch Welnemex ePubReader control")
 
 		'If we can't find the KePubReaderPatch do not patch.
 		If System.IO.Directory.Exists(PATCH_FOLDER_NAME) = False Then
-			tempString = String.Format("Unable to find KePubReader control patch source directory {0}.", PATCH_FOLDER_NAME)
-			LogAction(tempString)
+			LogAction(String.Format("Unable to find KePubReader control patch source directory {0}.", PATCH_FOLDER_NAME))
 			Return
 		End If
 
-		tempString = "Patching complete Welnemex ePubReader control."
-		LogAction(tempString)
+		LogAction("Patching complete Welnemex ePubReader control.")
 
 		MyCopyAllFilesAndFoldersInSourceFolder(System.IO.Path.Combine(PATCH_FOLDER_NAME, "ControlBinaries"), progKePubReaderDir)
 		MyCopyAllFilesAndFoldersInSourceFolder(System.IO.Path.Combine(PATCH_FOLDER_NAME, "Reader"), dataKePubReaderDir)
 
-		tempString = "Completed patching Welnemex ePubReader control"
-		LogAction(tempString)
+		LogAction("Completed patching Welnemex ePubReader control")
 
 	End Sub
 
 	Private Sub RegOcx(ByVal strOCX As String)
 		Try
-			Dim tempString As String
-			tempString = String.Format("Registering {0}", strOCX)
-			LogAction(tempString)
+			LogAction(String.Format("Registering {0}", strOCX))
 
 			Shell(String.Format("regsvr32.exe /s ""{0}""", strOCX), AppWinStyle.MinimizedFocus)
 		Catch ex As Exception
@@ -860,9 +839,7 @@ ErrDoPatch:     'Here the error message if an error occurs
 		Try
 			If System.IO.File.Exists(strOCX) = False Then Return
 
-			Dim tempString As String
-			tempString = String.Format("Unregistering {0}", strOCX)
-			LogAction(tempString)
+			LogAction(String.Format("Unregistering {0}", strOCX))
 
 			Shell(String.Format("regsvr32.exe /u /s ""{0}""", strOCX), AppWinStyle.MinimizedFocus)
 		Catch ex As Exception
@@ -873,9 +850,7 @@ ErrDoPatch:     'Here the error message if an error occurs
 	Private Sub AddToReg(ByVal strReg As String)
 		On Error Resume Next
 
-		Dim tempString As String
-		tempString = String.Format("Adding to Registry {0}", strReg)
-		LogAction(tempString)
+		LogAction(String.Format("Adding to Registry {0}", strReg))
 
 		' Use regedit to add registry information
 		Shell(String.Format("regedit.exe /s ""{0}""", strReg), vbHide)
@@ -945,7 +920,6 @@ ErrDoPatch:     'Here the error message if an error occurs
 
 		Dim toPath As String
 
-		Dim strLogMsg As String
 		toPath = System.IO.Path.Combine(strToDir, strNewName)
 		Dim intAttr As Short
 
@@ -966,23 +940,18 @@ ErrDoPatch:     'Here the error message if an error occurs
 			' Either of these results leaves the destination untouched and is only logged, not
 			' counted as a failure.
 			If compareResult = FileVersionCompareResult.NEWER_OR_SAME_IN_DEST Or compareResult = FileVersionCompareResult.NEWER_OR_SAME_IN_SOURCE Then
-				strLogMsg = String.Format("Skipping {0}.  Patching not needed because the file is newer or the same in {1}.", strFile, toPath)
-				LogAction(strLogMsg)
+				LogAction(String.Format("Skipping {0}.  Patching not needed because the file is newer or the same in {1}.", strFile, toPath))
 				Exit Sub
 			ElseIf compareResult = FileVersionCompareResult.ERROR_UNABLE_TO_COMPARE Then
-				strLogMsg = String.Format("Error:  Unable to compare newness of [{0}] and [{1}].", strFile, toPath)
-				LogAction(strLogMsg)
+				LogAction(String.Format("Error:  Unable to compare newness of [{0}] and [{1}].", strFile, toPath))
 				Exit Sub
 			ElseIf Not FileExists(strFile) Then
-				strLogMsg = String.Format("Error:  Unable to install file: [{0}] does not exist.", strFile)
-				LogAction(strLogMsg)
+				LogAction(String.Format("Error:  Unable to install file: [{0}] does not exist.", strFile))
 				Exit Sub
 			End If
 		End If
 
-		Dim tempString As String
-		tempString = String.Format("Copying {0} to {1}.", strFile, toPath)
-		LogAction(tempString)
+		LogAction(String.Format("Copying {0} to {1}.", strFile, toPath))
 
 		FileCopy(strFile, toPath)
 
@@ -1007,8 +976,7 @@ ErrDoPatch:     'Here the error message if an error occurs
 			' success branches.
 			boolRebootNeeded = True
 
-			strLogMsg = String.Format("A Reboot will be required to install {0}.", toPath)
-			LogAction(strLogMsg)
+			LogAction(String.Format("A Reboot will be required to install {0}.", toPath))
 
 			' Clearing the error here keeps the check below from counting a deferred replacement
 			' as a failure.
@@ -1029,11 +997,10 @@ ErrDoPatch:     'Here the error message if an error occurs
 	''' 16384 and 7232. Seek positions are 1-based, so length + 1 is just past the last byte.
 	''' </summary>
 	Private Sub MyAppendFile(ByRef strFmFile As String, ByRef strToFile As String)
-		Dim strIORes, strTempStr As String
+		Dim strIORes As String
 		Dim intFromFile, intToFile As Short, lngOrigLen, lngCopyLen As Integer
 
-		strTempStr = String.Format("Appending {0} to {1}.", strFmFile, strToFile)
-		LogAction(strTempStr)
+		LogAction(String.Format("Appending {0} to {1}.", strFmFile, strToFile))
 
 		intFromFile = CShort(FreeFile())
 		FileOpen(intFromFile, strFmFile, OpenMode.Binary)
@@ -1065,9 +1032,7 @@ ErrDoPatch:     'Here the error message if an error occurs
 	Private Sub MyMakeDir(ByVal strNewDir As String)
 		If Not IO.Directory.Exists(strNewDir) And Not IO.File.Exists(strNewDir) Then
 
-			Dim tempString As String
-			tempString = String.Format("Creating Directory {0}.", strNewDir)
-			LogAction(tempString)
+			LogAction(String.Format("Creating Directory {0}.", strNewDir))
 
 			IO.Directory.CreateDirectory(strNewDir)
 		End If
@@ -1075,9 +1040,7 @@ ErrDoPatch:     'Here the error message if an error occurs
 
 	Private Sub MyKillFile(ByVal strfname As String)
 		If System.IO.File.Exists(strfname) Then
-			Dim tempString As String
-			tempString = String.Format("Deleting File {0}.", strfname)
-			LogAction(tempString)
+			LogAction(String.Format("Deleting File {0}.", strfname))
 
 			Kill(strfname)
 		End If
@@ -1098,8 +1061,7 @@ ErrDoPatch:     'Here the error message if an error occurs
 	'Kill all active K3000Taskbar processes, doesn't work so well. 
 	Private Sub StopDALNELIOTaskBar(ByVal strK3Dir As String)
 		Try
-			Dim strTempStr As String = "Stopping DALNELIO Taskbar"
-			LogAction(strTempStr)
+			LogAction("Stopping DALNELIO Taskbar")
 
 			Shell(String.Format("""{0}"" -k", System.IO.Path.Combine(strK3Dir, "Apps/DALNELIOTaskbar.exe")), AppWinStyle.MinimizedFocus)
 			Sleep(1000)
@@ -1117,15 +1079,12 @@ ErrDoPatch:     'Here the error message if an error occurs
 		Dim hModule As Integer
 
 		Dim bIsWow64 As Boolean = False
-		Dim lpProcs As String
 		Dim intRC As Integer
 
 		'Figure out if the user is using 32bit or 64bit Windows
-		lpProcs = "kernel32"
-		hModule = GetModuleHandle(lpProcs)
+		hModule = GetModuleHandle("kernel32")
 
-		lpProcs = "IsWow64Process"
-		intRC = GetProcAddress(hModule, lpProcs)
+		intRC = GetProcAddress(hModule, "IsWow64Process")
 		If intRC <> 0 Then IsWow64Process(GetCurrentProcess(), bIsWow64)
 
 		IsHost64Bit = bIsWow64
