@@ -9,9 +9,6 @@ Public Module K1000Reflector
 
         Try
 
-            Dim currentAppDomainName As String
-            currentAppDomainName = AppDomain.CurrentDomain.FriendlyName
-
             Dim tempDomain As AppDomain
             tempDomain = AppDomain.CreateDomain("TemporaryAppDomain")
 
@@ -38,9 +35,6 @@ Public Module K1000Reflector
 
         Dim currentAppDomain As AppDomain
         currentAppDomain = AppDomain.CurrentDomain
-
-        Dim currentAppDomainName As String
-        currentAppDomainName = currentAppDomain.FriendlyName
 
         Try
             'SO - resolve handler is called when loader fails to resolve an assembly
