@@ -5,9 +5,9 @@ Module modMain
     ''' </summary>
     Public Sub Main()
         InitVars()
-        AnnounceKeyState(144)
-        AnnounceKeyState(20)
-        AnnounceKeyState(145)
+        AnnounceKeyState(Keys.NumLock)
+        AnnounceKeyState(Keys.CapsLock)
+        AnnounceKeyState(Keys.Scroll)
         SaveCalcSettings()
     End Sub
 

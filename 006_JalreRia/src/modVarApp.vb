@@ -269,8 +269,7 @@ Module modVarApp
 
         DirPath = Replace(DirPath, "LocalService", strUserName)
         DirPath = System.IO.Path.Combine(DirPath, "DALNELIO", mainProgram)
-        If VerifyDocDir(DirPath) Then
-        End If
+        VerifyDocDir(DirPath)
         GetK3000DocDirPath = DirPath
     End Function
 	
@@ -395,22 +394,21 @@ SaveK3000CalcSetting_Err:
         ' down (the high bit).
         If (lngRetVal And 1) = 1 Then
             Select Case KeyCode
-                ' 144, 20 and 145 are the Windows virtual key codes for Num Lock, Caps Lock and
-                ' Scroll Lock. Any other code leaves intMsgNum at 0.
-                Case 144
+                ' Any other key leaves intMsgNum at 0.
+                Case Keys.NumLock
                     intMsgNum = 61
-                Case 20
+                Case Keys.CapsLock
                     intMsgNum = 63
-                Case 145
+                Case Keys.Scroll
                     intMsgNum = 65
             End Select
         Else
             Select Case KeyCode
-                Case 144
+                Case Keys.NumLock
                     intMsgNum = 62
-                Case 20
+                Case Keys.CapsLock
                     intMsgNum = 64
-                Case 145
+                Case Keys.Scroll
                     intMsgNum = 66
             End Select
         End If
