@@ -50,11 +50,11 @@ namespace Welnemex.WordPredictionCommonCode
 
                 if (!string.IsNullOrEmpty(dataLine))
                 {
-                    Regex newLineRegex = new Regex(@"^(?i)(PhoneticMap file version){1}\s{1}[\d]+$");
+                    Regex versionHeaderRegex = new Regex(@"^(?i)(PhoneticMap file version){1}\s{1}[\d]+$");
 
                     // Only the first header match moves the reader into the version state. Data
                     // lines that come before the header are skipped without an error.
-                    if (state == ProcessingState.Unknown && newLineRegex.IsMatch(dataLine))
+                    if (state == ProcessingState.Unknown && versionHeaderRegex.IsMatch(dataLine))
                         state = ProcessingState.Version;
 
                     if (state == ProcessingState.Version)

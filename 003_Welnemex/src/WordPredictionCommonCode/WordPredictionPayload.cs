@@ -193,7 +193,7 @@ namespace Welnemex.WordPredictionCommonCode
             Dictionary<string, int> returnVal = new Dictionary<string, int>();
             // The descending sort by count is stable, so pairs with equal counts stay in key order
             // from the first sort.
-            returnVal.AddRange(WordPairs.OrderBy(y => y.Key).OrderByDescending(x => x.Value).Select(z => z));
+            returnVal.AddRange(WordPairs.OrderBy(y => y.Key).OrderByDescending(x => x.Value));
 
             return returnVal;
         }

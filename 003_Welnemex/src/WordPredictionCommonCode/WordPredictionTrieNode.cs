@@ -351,24 +351,24 @@ namespace Welnemex.WordPredictionCommonCode
             var filter = string.IsNullOrEmpty(wordListName) ? WordEnumerationFilter.AnyWordList : WordEnumerationFilter.WordList;
             EnumerateAllWords(string.Empty, ref wordFrequencies, filter, wordListName);
 
-            foreach (var pair in wordFrequencies.Keys)
+            foreach (var word in wordFrequencies.Keys)
             {
                 if (string.IsNullOrEmpty(wordListName))
                 {
-                    wordFrequencies[pair].WordListNames.Clear();
+                    wordFrequencies[word].WordListNames.Clear();
                 }
                 else
                 {
-                    wordFrequencies[pair].WordListNames.RemoveAll(x => x.Equals(wordListName, StringComparison.InvariantCultureIgnoreCase));
+                    wordFrequencies[word].WordListNames.RemoveAll(x => x.Equals(wordListName, StringComparison.InvariantCultureIgnoreCase));
                 }
 
                 // A word is deleted only once it belongs to no list and was never used in
                 // prediction: either it came from a list, or its frequency is 0 or less.
-                if (wordFrequencies[pair].AddedFromWordList || wordFrequencies[pair].WordFrequency <= 0)
+                if (wordFrequencies[word].AddedFromWordList || wordFrequencies[word].WordFrequency <= 0)
                 {
-                    if (wordFrequencies[pair].WordListNames.Count == 0)
+                    if (wordFrequencies[word].WordListNames.Count == 0)
                     {
-                        DeleteWord(pair);
+                        DeleteWord(word);
                     }
                 }
             }
@@ -458,9 +458,9 @@ namespace Welnemex.WordPredictionCommonCode
 
             if (associatedWords != null)
             {
-                foreach (var word_ in associatedWords)
+                foreach (var associatedWord in associatedWords)
                 {
-                    node.Payload.AddRelatedWord(wordListName, word_.Trim());
+                    node.Payload.AddRelatedWord(wordListName, associatedWord.Trim());
                 }
             }
         }
@@ -609,7 +609,7 @@ namespace Welnemex.WordPredictionCommonCode
                 return;
             }
 
-            var enumerable = OrderResults(tmpRes).Where(x => x.Key.Equals(word, StringComparison.OrdinalIgnoreCase)).Select(x => x);
+            var enumerable = OrderResults(tmpRes).Where(x => x.Key.Equals(word, StringComparison.OrdinalIgnoreCase));
             // With exactly one spelling its payload is returned directly and results is first
             // cleared.
             if (enumerable.Count() == 1)

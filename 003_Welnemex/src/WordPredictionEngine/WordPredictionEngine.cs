@@ -64,12 +64,12 @@ namespace Welnemex.WordPredictionEngine
 
                 if (map != null && map.LoadedSoundsCount() > 0)
                 {
-                    IDictionary<string, PhoneticMapPayload> foundPhoenticSubstitues = new Dictionary<string, PhoneticMapPayload>();
+                    IDictionary<string, PhoneticMapPayload> foundPhoneticSubstitues = new Dictionary<string, PhoneticMapPayload>();
 
-                    map.GetSubstitueSounds(testWord, ref foundPhoenticSubstitues);
+                    map.GetSubstitueSounds(testWord, ref foundPhoneticSubstitues);
 
-                    foreach (string sound in foundPhoenticSubstitues.Keys)
-                        foreach (string substitueSound in foundPhoenticSubstitues[sound].SubstitueSounds)
+                    foreach (string sound in foundPhoneticSubstitues.Keys)
+                        foreach (string substitueSound in foundPhoneticSubstitues[sound].SubstitueSounds)
                             testWordsList.Add(substitueSound + testWord.Substring(sound.Length));
                 }
             }
