@@ -421,4 +421,21 @@ namespace AxONLINEBOOKSLib {
         }
     }
     
-public delegate void _IOnlineBooksCtrlEvents_FetchDoneEventHandler(object sender, _IOnlineBooksCtrlEvents_FetchDoneEvent e);public delegate void _IOnlineBooksCtrlEvents_FetchProgressEventHandler(object sender, _IOnlineBooksCtrlEvents_FetchProgressEvent e);public delegate void _IOnlineBooksCtrlEvents_LookForBooksDoneEventHandler(object sender, _IOnlineBooksCtrlEvents_LookForBooksDoneEvent e);public delegate void _IOnlineBooksCtrlEvents_LookForBooksProgressEventHandler(object sender, _IOnlineBooksCtrlEvents_LookForBooksProgressEvent e);public delegate void _IOnlineBooksCtrlEvents_RequestFormatSelectionEventHandler(object sender, _IOnlineBooksCtrlEvents_RequestFormatSelectionEvent e);public delegate void _IOnlineBooksCtrlEvents_RequestLoginEventHandler(object sender, _IOnlineBooksCtrlEvents_RequestLoginEvent e);public delegate void _IOnlineBooksCtrlEvents_RequestMemberSelectionEventHandler(object sender, _IOnlineBooksCtrlEvents_RequestMemberSelectionEvent e);public delegate void _IOnlineBooksCtrlEvents_SearchDoneEventHandler(object sender, _IOnlineBooksCtrlEvents_SearchDoneEvent e);public delegate void _IOnlineBooksCtrlEvents_SearchProgressEventHandler(object sender, _IOnlineBooksCtrlEvents_SearchProgressEvent e);}
+    public delegate void _IOnlineBooksCtrlEvents_FetchDoneEventHandler(object sender, _IOnlineBooksCtrlEvents_FetchDoneEvent e);
+    
+    public delegate void _IOnlineBooksCtrlEvents_FetchProgressEventHandler(object sender, _IOnlineBooksCtrlEvents_FetchProgressEvent e);
+    
+    public delegate void _IOnlineBooksCtrlEvents_LookForBooksDoneEventHandler(object sender, _IOnlineBooksCtrlEvents_LookForBooksDoneEvent e);
+    
+    public delegate void _IOnlineBooksCtrlEvents_LookForBooksProgressEventHandler(object sender, _IOnlineBooksCtrlEvents_LookForBooksProgressEvent e);
+    
+    public delegate void _IOnlineBooksCtrlEvents_RequestFormatSelectionEventHandler(object sender, _IOnlineBooksCtrlEvents_RequestFormatSelectionEvent e);
+    
+    public delegate void _IOnlineBooksCtrlEvents_RequestLoginEventHandler(object sender, _IOnlineBooksCtrlEvents_RequestLoginEvent e);
+    
+    public delegate void _IOnlineBooksCtrlEvents_RequestMemberSelectionEventHandler(object sender, _IOnlineBooksCtrlEvents_RequestMemberSelectionEvent e);
+    
+    public delegate void _IOnlineBooksCtrlEvents_SearchDoneEventHandler(object sender, _IOnlineBooksCtrlEvents_SearchDoneEvent e);
+    
+    public delegate void _IOnlineBooksCtrlEvents_SearchProgressEventHandler(object sender, _IOnlineBooksCtrlEvents_SearchProgressEvent e);
+}
