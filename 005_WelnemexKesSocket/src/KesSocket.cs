@@ -48,9 +48,9 @@ namespace Welnemex.KesSocket {
                 return false;
             }
 
-            bool part1 = _socket.Poll( 1000, SelectMode.SelectRead );
-            bool part2 = ( _socket.Available == 0 );
-            if ( ( part1 && part2 ) ) {
+            bool readableOrClosed = _socket.Poll( 1000, SelectMode.SelectRead );
+            bool nothingToRead = ( _socket.Available == 0 );
+            if ( readableOrClosed && nothingToRead ) {
                 return false;
             }
             return true;
@@ -67,8 +67,7 @@ namespace Welnemex.KesSocket {
             }
             finally {
                 _socket = null;
-                if ( _state != null )
-                    _state = null;
+                _state = null;
             }
         }
 
