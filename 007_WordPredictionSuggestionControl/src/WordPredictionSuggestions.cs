@@ -17,7 +17,7 @@ namespace WordPredictionSuggestionControl
 		private int _configurationCheckSum;
 		private string _lastContextMenuTextRead = string.Empty;
 		private bool _ignoreActivationEvents;
-		private bool _escapeClosedFocusedList;
+		private bool _escapeClosesFocusedList;
 		private bool _useCtrlDownArrow;
 		private bool _configuredBorder;
 		private bool _showWordSelectionHotKey;
@@ -96,10 +96,10 @@ namespace WordPredictionSuggestionControl
 
 		public bool EscapeClosesFocusedList
 		{
-			get => _escapeClosedFocusedList;
+			get => _escapeClosesFocusedList;
 			set
 			{
-				_escapeClosedFocusedList = value;
+				_escapeClosesFocusedList = value;
 				SetEscapeClosesListWindowCheckState();
 			}
 		}
@@ -668,7 +668,7 @@ namespace WordPredictionSuggestionControl
 			}
 			else if (ShowWordSelectionHotKey)
 			{
-				var num = NumbericKeyValue(e);
+				var num = NumericKeyValue(e);
 
 				if (num != -1)
 				{
@@ -701,7 +701,7 @@ namespace WordPredictionSuggestionControl
 		/// and the number pad are mapped to the values zero through nine.
 		/// </summary>
 		/// <param name="keyDownArgs">The details of the key pressed.</param>
-		private int NumbericKeyValue(KeyEventArgs keyDownArgs)
+		private int NumericKeyValue(KeyEventArgs keyDownArgs)
 		{
 			var numericKey = -1;
 
@@ -826,7 +826,7 @@ namespace WordPredictionSuggestionControl
 			SpeakBooleanContextListItem(_escapeClosesListWindowToolStripMenuItem.Text, EscapeClosesFocusedList);
 		}
 
-		private void _showWordSelectionNumbersToolStripMenuItem_Click(object sender, EventArgs e)
+		private void _showWordSelectionHotKeyToolStripMenuItem_Click(object sender, EventArgs e)
 		{
 			ShowWordSelectionHotKey = !ShowWordSelectionHotKey;
 			SpeakBooleanContextListItem(_showWordSelectionHotKeyToolStripMenuItem.Text, ShowWordSelectionHotKey);
@@ -906,11 +906,11 @@ namespace WordPredictionSuggestionControl
 			// Suppresses speaking in SelectedValueChanged while the selection is restored after
 			// the definition request.
 			_stopTalking = true;
-			var selittem = HandleShowWordListDefinitionRequest();
+			var selectedItem = HandleShowWordListDefinitionRequest();
 
 			// Reselects the word the definition was shown for, or the first word if it is gone.
 			if (_suggestionsListBox.Items.Count > 0)
-				_suggestionsListBox.SelectedIndex = string.IsNullOrEmpty(selittem) || !_suggestionsListBox.Items.Contains(selittem) ? 0 : _suggestionsListBox.Items.IndexOf(selittem);
+				_suggestionsListBox.SelectedIndex = string.IsNullOrEmpty(selectedItem) || !_suggestionsListBox.Items.Contains(selectedItem) ? 0 : _suggestionsListBox.Items.IndexOf(selectedItem);
 
 			_stopTalking = false;
 		}
@@ -1165,7 +1165,7 @@ namespace WordPredictionSuggestionControl
 			_showWordSelectionHotKeyToolStripMenuItem.Name = "_showWordSelectionHotKeyToolStripMenuItem";
 			_showWordSelectionHotKeyToolStripMenuItem.Size = new Size(231, 22);
 			_showWordSelectionHotKeyToolStripMenuItem.Text = "Show Word Selection Hot Key";
-			_showWordSelectionHotKeyToolStripMenuItem.Click += _showWordSelectionNumbersToolStripMenuItem_Click;
+			_showWordSelectionHotKeyToolStripMenuItem.Click += _showWordSelectionHotKeyToolStripMenuItem_Click;
 
 			// WordPredictionSuggestions
 			AutoScaleDimensions = new SizeF(6F, 13F);
