@@ -499,7 +499,6 @@ namespace K3LocalReadTheWebHost
                 //...but NET and Stand Alone with multiple users must provide username for license check.
                 else if (productId.TestForStandAloneProductWithMultipleUsers() || productId.TestForNetLicenseProduct())
                     _authenticationMethod = RtwAuthenticationMethod.USERNAME;
-                productId = null;
             }
         }
 
@@ -819,7 +818,7 @@ namespace K3LocalReadTheWebHost
         {
             // This checks the buffer size, not byteCount. A zero byteCount still decodes to an
             // empty string.
-            if (Enumerable.Count(bytes) == 0)
+            if (bytes.Length == 0)
                 return string.Empty;
 
             string reply = Encoding.UTF8.GetString(bytes, 0, byteCount);
@@ -867,11 +866,11 @@ namespace K3LocalReadTheWebHost
             result = string.Join(string.Empty, messageSegments);
 
             //A chunked message will still end with EOF.  However, this method could be called under other circumstances and may not.
-            int eofSegmentLength = result.IndexOf(_eofTerminator);
+            int eofIndex = result.IndexOf(_eofTerminator);
             // The segments are already trimmed at EOF, so this only catches a marker that spans
             // two receives.
-            if (eofSegmentLength > 1)
-                result = result.Remove(eofSegmentLength);
+            if (eofIndex > 1)
+                result = result.Remove(eofIndex);
 
             return result;
         }
@@ -891,14 +890,14 @@ namespace K3LocalReadTheWebHost
 
             // A marker split across two receives is not found, and reading continues until the
             // peer closes.
-            int eofSegmentLength = result.IndexOf(_eofTerminator);
-            if (eofSegmentLength > 0)
-                result = result.Remove(eofSegmentLength);
+            int eofIndex = result.IndexOf(_eofTerminator);
+            if (eofIndex > 0)
+                result = result.Remove(eofIndex);
 
             data.Add(result);
 
             // A bare EOF at the start of a segment (index 0) does not count as found.
-            return eofSegmentLength > 0;
+            return eofIndex > 0;
         }
 
         /**
@@ -1209,9 +1208,9 @@ namespace K3LocalReadTheWebHost
         {
             // Matches by process name, so any running program whose process has the same name also
             // counts.
-            var pname = Process.GetProcessesByName(Process.GetCurrentProcess().ProcessName);
+            var processes = Process.GetProcessesByName(Process.GetCurrentProcess().ProcessName);
 
-            return pname.Count() != 1;
+            return processes.Length != 1;
         }
 
 
@@ -1227,7 +1226,7 @@ namespace K3LocalReadTheWebHost
         {
             // Only events at or above the configured level are logged. OFF must have the highest
             // value so that it suppresses everything.
-            if ((int)eventType < (int)_loggingLevel)
+            if (eventType < _loggingLevel)
                 return;
 
             _logWriter.WriteToLog(eventType, format, list);
