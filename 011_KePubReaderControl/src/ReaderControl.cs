@@ -186,9 +186,7 @@ namespace KePubReaderControl
             _browserLoaded = new TaskCompletionSource<bool>();
 
             var welnemexReaderBrowserUrl = @"http://localhost:8080/epubViewer.html";
-            _browser = new ChromiumWebBrowser(welnemexReaderBrowserUrl)
-            {
-            };
+            _browser = new ChromiumWebBrowser(welnemexReaderBrowserUrl);
 
             WireBrowserControlEvents(_browser);
 
@@ -208,10 +206,10 @@ namespace KePubReaderControl
                 {
                     SendDiagnosticMessage("MainFrame finished loading.");
 
-                    string html = string.Format("Chromium: {0}, CEF: {1}, CefSharp: {2}", Cef.ChromiumVersion, Cef.CefVersion, Cef.CefSharpVersion);
+                    string versions = string.Format("Chromium: {0}, CEF: {1}, CefSharp: {2}", Cef.ChromiumVersion, Cef.CefVersion, Cef.CefSharpVersion);
                     string arch = Environment.Is64BitProcess ? "x64" : "x86";
                     string environment = String.Format("Environment: {0}", arch);
-                    SendDiagnosticMessage("{0}, {1}", html, environment);
+                    SendDiagnosticMessage("{0}, {1}", versions, environment);
 
                     // This is the only place that marks the browser ready, and it is cleared again
                     // on each InitializeBrowser.
