@@ -58,14 +58,14 @@ namespace WordPredictionMapPatcher
 			string backupMapName = string.Empty;
 			string targetMapName = string.Empty;
 
-			if (SetupPhonenticMapUpdate(args, out updateMapName, out targetMapName, out backupMapName))
+			if (SetupPhoneticMapUpdate(args, out updateMapName, out targetMapName, out backupMapName))
 			{
 				Console.Write(string.Format("Updating phonetic map file {0} : ", targetMapName));
 				// A missing or invalid file reads as -1 or 0. An unreadable update therefore never
 				// replaces the target, but a valid update replaces an unversioned or
 				// missing-header target.
-				int targetPhoneticFileVersion = (int)FindPhonenticFileVersion(targetMapName);
-				int updatePhoneticFileVersion = (int)FindPhonenticFileVersion(updateMapName);
+				int targetPhoneticFileVersion = FindPhoneticFileVersion(targetMapName);
+				int updatePhoneticFileVersion = FindPhoneticFileVersion(updateMapName);
 				if (updatePhoneticFileVersion > targetPhoneticFileVersion)
 				{
 					Console.WriteLine(string.Format("Updating from version {0} to {1}", targetPhoneticFileVersion, updatePhoneticFileVersion));
@@ -81,7 +81,7 @@ namespace WordPredictionMapPatcher
 			}
 		}
 
-		private static int FindPhonenticFileVersion(string filename)
+		private static int FindPhoneticFileVersion(string filename)
 		{
 			int version = -1;
 			if (string.IsNullOrEmpty(filename))
@@ -435,7 +435,7 @@ namespace WordPredictionMapPatcher
 			return true;
 		}
 
-		private static bool SetupPhonenticMapUpdate(string[] args, out string updateMapName, out string targetMapName, out string backupMapName)
+		private static bool SetupPhoneticMapUpdate(string[] args, out string updateMapName, out string targetMapName, out string backupMapName)
 		{
 			updateMapName = targetMapName = backupMapName = string.Empty;
 
