@@ -111,22 +111,22 @@ namespace GarraDor
             if(inputRatio > outputRatio)
             {
                 // new image is wider than original
-                int heightOfScript = (int)Math.Floor((double)outputImageHeight * outputRatio / inputRatio);
-                destRect = new Rectangle(outputRect.X, outputRect.Y + (outputImageHeight - heightOfScript) / 2,
-                    outputImageWidth, heightOfScript);
+                int scaledHeight = (int)Math.Floor(outputImageHeight * outputRatio / inputRatio);
+                destRect = new Rectangle(outputRect.X, outputRect.Y + (outputImageHeight - scaledHeight) / 2,
+                    outputImageWidth, scaledHeight);
             }
             else if(inputRatio < outputRatio)
             {
                 // new image is taller than original
-                int widthOfScript = (int)Math.Floor((double)outputImageWidth * inputRatio / outputRatio);
+                int scaledWidth = (int)Math.Floor(outputImageWidth * inputRatio / outputRatio);
                 // The X offset is relative to zero, not outputRect.X; every caller here passes X =
                 // 0.
-                destRect = new Rectangle((outputImageWidth - widthOfScript) / 2, outputRect.Y,
-                    widthOfScript, outputImageHeight);
+                destRect = new Rectangle((outputImageWidth - scaledWidth) / 2, outputRect.Y,
+                    scaledWidth, outputImageHeight);
             }
             else
             {
-                // raios are the same
+                // ratios are the same
                 destRect = destRectOrig;
             }
 

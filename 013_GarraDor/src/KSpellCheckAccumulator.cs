@@ -362,10 +362,8 @@ namespace GarraDor
 		}
 		public List<string> GetDebugContentLines()
 		{
-            List<string> lines = new List<string>();
-            // Replaces the empty list, so the page lines come first, followed by each word's
-            // lines.
-            lines = misspellingPageStats.GetDebugContentLines();
+            // The page lines come first, followed by each word's lines.
+            List<string> lines = misspellingPageStats.GetDebugContentLines();
 
             foreach(var pair in mispellings)
             {

@@ -41,12 +41,12 @@ namespace GarraDor
 				double outRatio = (double)outputWidth / (double)outputHeight;
 				if (inRatio > outRatio)
 				{
-					int newHeight = (int)Math.Floor((double)outputHeight * outRatio / inRatio);
+					int newHeight = (int)Math.Floor(outputHeight * outRatio / inRatio);
 					newDrawRect = new Rectangle(0, (outputHeight - newHeight) / 2, outputWidth, newHeight);
 				}
 				else if (inRatio < outRatio)
 				{
-					int newWidth = (int)Math.Floor((double)outputWidth * inRatio / outRatio);
+					int newWidth = (int)Math.Floor(outputWidth * inRatio / outRatio);
 					newDrawRect = new Rectangle((outputWidth - newWidth) / 2, 0, newWidth, outputHeight);
 				}
 				else
