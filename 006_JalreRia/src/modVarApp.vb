@@ -297,7 +297,7 @@ Module modVarApp
 		
 		' An error jumps straight to the handler, so settings read before it stay and later ones
 		' keep their defaults.
-		On Error GoTo LoadK3000CalculatorSettings_Err
+		On Error GoTo LoadK3000Settings_Err
 		
 		'Speech
 		intVoiceLang = GetFromNamedPrefFile("Speech", "ReadingLanguage", CStr(intVoiceLang), k3000SettingsFilePath)
@@ -336,7 +336,7 @@ Module modVarApp
 
         Exit Sub
 
-LoadK3000CalculatorSettings_Err:
+LoadK3000Settings_Err:
 		LogError(1, "Error in ReloadUserSettings. " & Err.Number & " " & Err.Description & ".")
 		
 	End Sub
@@ -344,7 +344,7 @@ LoadK3000CalculatorSettings_Err:
     Private Sub LoadK3000CalcSettings()
 
         ' As in LoadK3000Settings, a failed read or conversion skips the keys after it.
-        On Error GoTo LoadK3000CalculatorView_Err
+        On Error GoTo LoadK3000CalcSettings_Err
 
         intCalcView = GetFromNamedPrefFile("Calculator", "CalcView", CStr(intCalcView), calculatorSettingsFilePath)
 
@@ -356,7 +356,7 @@ LoadK3000CalculatorSettings_Err:
 
         Exit Sub
 
-LoadK3000CalculatorView_Err:
+LoadK3000CalcSettings_Err:
         LogError(1, "Error in ReloadUserSettings. " & Err.Number & " " & Err.Description & ".")
 
     End Sub
@@ -367,7 +367,7 @@ LoadK3000CalculatorView_Err:
 
 	Private Sub SaveK3000CalcSettings()
 		
-		On Error GoTo SaveK3000CalcSetting_Err
+		On Error GoTo SaveK3000CalcSettings_Err
 
         ' These three keys must stay in step with the ones LoadK3000CalcSettings reads.
         SaveToNamedPrefFile("Calculator", "CalcView", CStr(intCalcView), calculatorSettingsFilePath)
@@ -380,7 +380,7 @@ LoadK3000CalculatorView_Err:
 
         Exit Sub
 
-SaveK3000CalcSetting_Err:
+SaveK3000CalcSettings_Err:
         MessageBox.Show("Where there was an error!")
 		
 	End Sub
