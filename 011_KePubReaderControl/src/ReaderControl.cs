@@ -91,10 +91,10 @@ namespace KePubReaderControl
         //
         // Flags related to the browser control.
         //
-        private bool _browserIsReady;
-
-        // Completed when the main frame has loaded, as _browserIsReady is set.
+        // Completed when the main frame has loaded; a new one is made for each browser.
         private TaskCompletionSource<bool> _browserLoaded;
+
+        private bool _browserIsReady => _browserLoaded != null && _browserLoaded.Task.IsCompleted;
 
 
 
@@ -182,7 +182,6 @@ namespace KePubReaderControl
 
         private void InitializeBrowser()
         {
-            _browserIsReady = false;
             _browserLoaded = new TaskCompletionSource<bool>();
 
             var welnemexReaderBrowserUrl = @"http://localhost:8080/epubViewer.html";
@@ -211,9 +210,8 @@ namespace KePubReaderControl
                     string environment = String.Format("Environment: {0}", arch);
                     SendDiagnosticMessage("{0}, {1}", versions, environment);
 
-                    // This is the only place that marks the browser ready, and it is cleared again
-                    // on each InitializeBrowser.
-                    _browserIsReady = true;
+                    // This is the only place that marks the browser ready, and each
+                    // InitializeBrowser starts a browser that is not.
                     _browserLoaded.TrySetResult(true);
                 }
             };
