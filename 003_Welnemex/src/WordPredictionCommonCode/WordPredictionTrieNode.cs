@@ -610,14 +610,15 @@ namespace Welnemex.WordPredictionCommonCode
             }
 
             var enumerable = OrderResults(tmpRes).Where(x => x.Key.Equals(word, StringComparison.OrdinalIgnoreCase));
+            int spellingCount = enumerable.Count();
             // With exactly one spelling its payload is returned directly and results is first
             // cleared.
-            if (enumerable.Count() == 1)
+            if (spellingCount == 1)
             {
                 results.Clear();
                 results.AddRange(enumerable);
             }
-            else if (enumerable.Any())
+            else if (spellingCount > 1)
             {
                 // With several spellings, for example "the" and "The", their pairs are merged into
                 // one new payload stored under the lower-cased word.
